@@ -662,5 +662,9 @@ Partial Public Class Kennzahlen
         maxminusmin = True
     End Sub
 
+    Private Sub cb_maxminusmin_Unchecked(sender As Object, e As RoutedEventArgs) Handles cb_maxminusmin.Unchecked
+        maxminusmin = False
+    End Sub
+
 End Class
 End Namespace

@@ -10,30 +10,6 @@ Namespace AnalogAnzeige_WPF
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents mycanvas As System.Windows.Controls.Canvas
-
-    Friend WithEvents Viewbox1 As System.Windows.Controls.Viewbox
-
-    Friend WithEvents millimetercanvas As System.Windows.Controls.Canvas
-
-    Friend WithEvents Millimeterpapier As System.Windows.Controls.Image
-
-    Friend WithEvents mitte As System.Windows.Shapes.Line
-
-    Friend WithEvents fib_min As System.Windows.Controls.Label
-
-    Friend WithEvents alles3 As System.Windows.Media.TransformGroup
-
-    Friend WithEvents trans3 As System.Windows.Media.TranslateTransform
-
-    Friend WithEvents fi_max As System.Windows.Controls.Label
-
-    Friend WithEvents alles As System.Windows.Media.TransformGroup
-
-    Friend WithEvents trans As System.Windows.Media.TranslateTransform
-
-    Friend WithEvents fi_min As System.Windows.Controls.Label
-
 #Region "Verschieben der Schieber" 'Maus-Events für die beweglichen Linien
 
     ''' <summary>

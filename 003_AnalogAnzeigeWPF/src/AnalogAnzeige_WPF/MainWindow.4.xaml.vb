@@ -11,35 +11,6 @@ Namespace AnalogAnzeige_WPF
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents zeiger As System.Windows.Shapes.Line
-    Friend WithEvents Zeiger_dick As System.Windows.Shapes.Line
-    Friend WithEvents zeiger2 As System.Windows.Shapes.Line
-    Friend WithEvents Zeiger_dick2 As System.Windows.Shapes.Line
-    Friend WithEvents grenze_gelb As System.Windows.Shapes.Line
-    Friend WithEvents grenze_rot As System.Windows.Shapes.Line
-    Friend WithEvents HMess As System.Windows.Controls.Label
-    Friend WithEvents MMess As System.Windows.Controls.Label
-    Friend WithEvents b_DOWN As System.Windows.Controls.Button
-    Friend WithEvents b_UP As System.Windows.Controls.Button
-    Friend WithEvents Grenzen As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents b_timerup As System.Windows.Controls.Button
-    Friend WithEvents b_timerdown As System.Windows.Controls.Button
-    Friend WithEvents cb_freeze As System.Windows.Controls.CheckBox
-    Friend WithEvents cb_maxmin_man As System.Windows.Controls.CheckBox
-    Friend WithEvents leuchteR As System.Windows.Shapes.Ellipse
-    Friend WithEvents cb_com As System.Windows.Controls.ComboBox
-    Friend WithEvents cb_achse As System.Windows.Controls.ComboBox
-    Friend WithEvents Button1 As System.Windows.Controls.Button
-    Friend WithEvents Button2 As System.Windows.Controls.Button
-    Friend WithEvents Zeigeroption As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents NULL As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents NULLB As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents REC As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents leuchteG As System.Windows.Shapes.Ellipse
-    Friend WithEvents leuchteB As System.Windows.Shapes.Ellipse
-    Friend WithEvents poti1 As System.Windows.Controls.Slider
-    Friend WithEvents poti2 As System.Windows.Controls.Slider
-
 #Region "XML"
 
     ''' <summary>
@@ -279,7 +250,7 @@ Partial Public Class MainWindow
     ''' Steps channel A through 1 (subtract), 2 (off), 3 (add), then back to 1. A start value of 0
     ''' goes to 1.
     ''' </summary>
-    Private Sub Button1_Click()   'manueller Quellenwechsel
+    Private Sub Button1_Click() Handles Button1.Click   'manueller Quellenwechsel
         mo1 = mo1 + 1
         If mo1 = 4 Then mo1 = 1
         mo1_wechsel()
@@ -288,7 +259,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub Button2_Click()   'manueller Quellenwechsel
+    Private Sub Button2_Click() Handles Button2.Click   'manueller Quellenwechsel
         mo2 = mo2 + 1
         If mo2 = 4 Then mo2 = 1
         mo2_wechsel()
@@ -442,7 +413,7 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Lowering index selects a larger range, and index 0 is the largest.
     ''' </summary>
-    Private Sub b_UP_Click()
+    Private Sub b_UP_Click() Handles b_UP.Click
         index = index - 1                      ' Zähler zurücksetzen
         b_DOWN.IsEnabled = True                ' nach vorherigem Zurücksetzen wird der Button wieder freigeschaltet
         indexauswahl()                         'Messbereich anpassen
@@ -472,7 +443,7 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Mirror of b_UP_Click. Raising index selects a smaller range, up to 11.
     ''' </summary>
-    Private Sub b_DOWN_Click()
+    Private Sub b_DOWN_Click() Handles b_DOWN.Click
         index = index + 1
         b_UP.IsEnabled = True
         indexauswahl()
@@ -498,7 +469,7 @@ Partial Public Class MainWindow
     ''' Raises indextimer and re-enables b_timerdown. At 12, b_timerup is locked instead, so this
     ''' step is paired with that button's limit.
     ''' </summary>
-    Private Sub timerdown()
+    Private Sub timerdown() Handles b_timerup.Click
         indextimer = indextimer + 1
         b_timerdown.IsEnabled = True
         indexauswahltimer()
@@ -517,7 +488,7 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Lowers indextimer toward 0. At 0, b_timerdown is locked, matching bereichsgrenz_erreicht.
     ''' </summary>
-    Private Sub timerup()
+    Private Sub timerup() Handles b_timerdown.Click
         indextimer = indextimer - 1
         b_timerup.IsEnabled = True
 

@@ -187,7 +187,7 @@ Partial Public Class MainWindow
                 HMess.Content = Format(messwert1, format_stellen)
             End If
         ElseIf NULLB.IsChecked = True Then
-            zeichne_zeiger(messwertsumme_dicke_x2, messwertsumme_dicke_y1, messwert2, 1)
+            zeichne_zeiger(messwertsumme_dicke_x2, messwertsumme_dicke_y1, messwert2, 3)
             zeiger2.X2 = messwertsumme_dicke_x2
             zeiger2.Y2 = messwertsumme_dicke_y1
             zeichne_zeigerdick(messwertsumme_dicke_x1, messwertsumme_dicke_y2, messwertsumme_dicke_x2, messwertsumme_dicke_y1)

@@ -232,7 +232,7 @@ Partial Public Class MainWindow
         'Kanalzuweisung zur Analogeseite
         indexauswahltimer()
 
-        canvas_rec.Visibility = Not Windows.Visibility.Visible
+        canvas_rec.Visibility = Windows.Visibility.Hidden
 
         arraymalen()
 
@@ -400,7 +400,7 @@ Partial Public Class MainWindow
         End If
     End Sub
 
-    Sub oeffnen()
+    Sub oeffnen() Handles b_oeffnen.Click
 
         Dim StreWorkbookCell As String
         Dim dateiöffnen As New Microsoft.Win32.OpenFileDialog
@@ -424,12 +424,12 @@ Partial Public Class MainWindow
             StreWorkbookCell = strOrderFilePath
         End If
         ' Process.Start opens the file in the program associated with its type.
-        System.Diagnostics.Process.Start(StreWorkbookCell)
+        System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(StreWorkbookCell) With {.UseShellExecute = True})
 
 
     End Sub
 
-    Sub print()
+    Sub print() Handles b_drucken.Click
         Dim pd As New PrintDialog
         Dim printSize As Size
         Dim dlgResult As Boolean?
@@ -542,10 +542,10 @@ Partial Public Class MainWindow
 
                 Else
                     If (messwertoperator1 <> 0 Or Zeigeroption.IsChecked = True) Then
-                        pathsammlung(i).Visibility = Not Windows.Visibility.Visible
+                        pathsammlung(i).Visibility = Windows.Visibility.Hidden
                     End If
                     If (messwertoperator2 <> 0 And Zeigeroption.IsChecked = False) Then
-                        pathsammlung_B(i).Visibility = Not Windows.Visibility.Visible
+                        pathsammlung_B(i).Visibility = Windows.Visibility.Hidden
                     End If
 
 

@@ -456,7 +456,7 @@ Namespace AnalogAnzeige_WPF
 
 
         'LINREG Checkbox geklickt
-        Private Sub reihe_lincut()
+        Private Sub reihe_lincut() Handles cb_linreg.Click
             If cb_linreg.IsChecked = True Then
                 flag_reihe = 1
                 cb_linreg.IsEnabled = False
@@ -467,7 +467,7 @@ Namespace AnalogAnzeige_WPF
 
         End Sub
         'cut_undo
-        Private Sub rohdaten_back()
+        Private Sub rohdaten_back() Handles cb_rohlinreg.Click
             If flag_reihe = 2 Then
                 cb_linreg.IsChecked = False
             End If

@@ -185,7 +185,7 @@ Partial Public Class MainWindow
         stelle_genauigkeit(-messwert2)
     End Sub
 
-    Sub pause_rec()
+    Sub pause_rec() Handles tb_pause.Checked
         ' The stopwatch stops, and maxmin_pause becomes 1, only while recording; resume_rec clears
         ' maxmin_pause in every case.
         If Start_rec.IsChecked = True Then
@@ -194,7 +194,7 @@ Partial Public Class MainWindow
         End If
     End Sub
 
-    Sub resume_rec()
+    Sub resume_rec() Handles tb_pause.Unchecked
         If Start_rec.IsChecked = True Then
             stopwatch.Start()
         End If
@@ -211,8 +211,8 @@ Partial Public Class MainWindow
             lb_progress.Content = name
         End If
         If zaehler = maxwert Then
-            pb_Ladeanzeige.Visibility = Not Windows.Visibility.Visible
-            lb_progress.Visibility = Not Windows.Visibility.Visible
+            pb_Ladeanzeige.Visibility = Windows.Visibility.Hidden
+            lb_progress.Visibility = Windows.Visibility.Hidden
 
         End If
     End Sub
@@ -259,8 +259,8 @@ Partial Public Class MainWindow
             lb_maxi.Visibility = Windows.Visibility.Visible
             lb_mini.Visibility = Windows.Visibility.Visible
 
-            lb_maxi_B.Visibility = Not Windows.Visibility.Visible
-            lb_mini_B.Visibility = Not Windows.Visibility.Visible
+            lb_maxi_B.Visibility = Windows.Visibility.Hidden
+            lb_mini_B.Visibility = Windows.Visibility.Hidden
 
             lb_maxiC.Content = "Max:"
             lb_miniC.Content = "Min:"
@@ -271,52 +271,52 @@ Partial Public Class MainWindow
 
                 lb_FiC.Content = "Fi:"
                 lb_FiC.FontSize = 17
-                lb_Fi.Visibility = Not globale_methoden.Fi
-                lb_FiC.Visibility = Not globale_methoden.Fi
+                lb_Fi.Visibility = If(globale_methoden.Fi, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                lb_FiC.Visibility = If(globale_methoden.Fi, Windows.Visibility.Visible, Windows.Visibility.Hidden)
             Else
 
                 lb_FiC.Content = "Max-Min:"
                 lb_FiC.FontSize = 17
-                lb_Fi.Visibility = Not globale_methoden.maxminusmin
-                lb_FiC.Visibility = Not globale_methoden.maxminusmin
+                lb_Fi.Visibility = If(globale_methoden.maxminusmin, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                lb_FiC.Visibility = If(globale_methoden.maxminusmin, Windows.Visibility.Visible, Windows.Visibility.Hidden)
 
             End If
 
             lb_fi2C.Content = "fi:"
 
-            lb_Fi_B.Visibility = Not Windows.Visibility.Visible
-            lb_FiC_B.Visibility = Not Windows.Visibility.Visible
+            lb_Fi_B.Visibility = Windows.Visibility.Hidden
+            lb_FiC_B.Visibility = Windows.Visibility.Hidden
 
-            lb_fi2.Visibility = Not globale_methoden.fi2
-            lb_fi2C.Visibility = Not globale_methoden.fi2
-            lb_fi2_info.Visibility = Not globale_methoden.fi2
+            lb_fi2.Visibility = If(globale_methoden.fi2, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+            lb_fi2C.Visibility = If(globale_methoden.fi2, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+            lb_fi2_info.Visibility = If(globale_methoden.fi2, Windows.Visibility.Visible, Windows.Visibility.Hidden)
 
-            lb_fi2_B.Visibility = Not Windows.Visibility.Visible
-            lb_fi2C_B.Visibility = Not Windows.Visibility.Visible
-            lb_fi2_Binfo.Visibility = Not Windows.Visibility.Visible
+            lb_fi2_B.Visibility = Windows.Visibility.Hidden
+            lb_fi2C_B.Visibility = Windows.Visibility.Hidden
+            lb_fi2_Binfo.Visibility = Windows.Visibility.Hidden
 
             lb_maxiC.Visibility = Windows.Visibility.Visible
             lb_miniC.Visibility = Windows.Visibility.Visible
 
-            lb_maxi_BC.Visibility = Not Windows.Visibility.Visible
-            lb_mini_BC.Visibility = Not Windows.Visibility.Visible
+            lb_maxi_BC.Visibility = Windows.Visibility.Hidden
+            lb_mini_BC.Visibility = Windows.Visibility.Hidden
 
 
         Else
             ' An operator of 0 drops channel A from the readouts and from lb_info.
             If messwertoperator1 = 0 Then
 
-                lb_maxi.Visibility = Not Windows.Visibility.Visible
-                lb_mini.Visibility = Not Windows.Visibility.Visible
-                lb_maxiC.Visibility = Not Windows.Visibility.Visible
-                lb_miniC.Visibility = Not Windows.Visibility.Visible
+                lb_maxi.Visibility = Windows.Visibility.Hidden
+                lb_mini.Visibility = Windows.Visibility.Hidden
+                lb_maxiC.Visibility = Windows.Visibility.Hidden
+                lb_miniC.Visibility = Windows.Visibility.Hidden
 
-                lb_Fi.Visibility = Not Windows.Visibility.Visible
-                lb_FiC.Visibility = Not Windows.Visibility.Visible
+                lb_Fi.Visibility = Windows.Visibility.Hidden
+                lb_FiC.Visibility = Windows.Visibility.Hidden
 
-                lb_fi2.Visibility = Not Windows.Visibility.Visible
-                lb_fi2C.Visibility = Not Windows.Visibility.Visible
-                lb_fi2_info.Visibility = Not Windows.Visibility.Visible
+                lb_fi2.Visibility = Windows.Visibility.Hidden
+                lb_fi2C.Visibility = Windows.Visibility.Hidden
+                lb_fi2_info.Visibility = Windows.Visibility.Hidden
 
             Else
 
@@ -334,39 +334,39 @@ Partial Public Class MainWindow
 
                     lb_FiC.Content = "A-Fi:"
                     lb_FiC.FontSize = 17
-                    lb_Fi.Visibility = Not globale_methoden.Fi
-                    lb_FiC.Visibility = Not globale_methoden.Fi
+                    lb_Fi.Visibility = If(globale_methoden.Fi, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                    lb_FiC.Visibility = If(globale_methoden.Fi, Windows.Visibility.Visible, Windows.Visibility.Hidden)
                 Else
                     lb_FiC.FontSize = 17
                     lb_FiC.Content = "Max-Min:"
-                    lb_Fi.Visibility = Not globale_methoden.maxminusmin
-                    lb_FiC.Visibility = Not globale_methoden.maxminusmin
+                    lb_Fi.Visibility = If(globale_methoden.maxminusmin, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                    lb_FiC.Visibility = If(globale_methoden.maxminusmin, Windows.Visibility.Visible, Windows.Visibility.Hidden)
                 End If
                 lb_fi2C.Content = "A-fi:"
 
                 lb_maxiC.Visibility = Windows.Visibility.Visible
                 lb_miniC.Visibility = Windows.Visibility.Visible
 
-                lb_fi2.Visibility = Not globale_methoden.fi2
-                lb_fi2C.Visibility = Not globale_methoden.fi2
-                lb_fi2_info.Visibility = Not globale_methoden.fi2
+                lb_fi2.Visibility = If(globale_methoden.fi2, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                lb_fi2C.Visibility = If(globale_methoden.fi2, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                lb_fi2_info.Visibility = If(globale_methoden.fi2, Windows.Visibility.Visible, Windows.Visibility.Hidden)
             End If
 
             ' An operator of 0 likewise drops channel B; otherwise its sign and name are appended,
             ' so with A off lb_info shows only e.g. "-B".
             If messwertoperator2 = 0 Then
 
-                lb_maxi_B.Visibility = Not Windows.Visibility.Visible
-                lb_mini_B.Visibility = Not Windows.Visibility.Visible
-                lb_maxi_BC.Visibility = Not Windows.Visibility.Visible
-                lb_mini_BC.Visibility = Not Windows.Visibility.Visible
+                lb_maxi_B.Visibility = Windows.Visibility.Hidden
+                lb_mini_B.Visibility = Windows.Visibility.Hidden
+                lb_maxi_BC.Visibility = Windows.Visibility.Hidden
+                lb_mini_BC.Visibility = Windows.Visibility.Hidden
 
-                lb_Fi_B.Visibility = Not Windows.Visibility.Visible
-                lb_FiC_B.Visibility = Not Windows.Visibility.Visible
+                lb_Fi_B.Visibility = Windows.Visibility.Hidden
+                lb_FiC_B.Visibility = Windows.Visibility.Hidden
 
-                lb_fi2_B.Visibility = Not Windows.Visibility.Visible
-                lb_fi2_Binfo.Visibility = Not Windows.Visibility.Visible
-                lb_fi2C_B.Visibility = Not Windows.Visibility.Visible
+                lb_fi2_B.Visibility = Windows.Visibility.Hidden
+                lb_fi2_Binfo.Visibility = Windows.Visibility.Hidden
+                lb_fi2C_B.Visibility = Windows.Visibility.Hidden
             Else
 
                 lb_info.Content = CStr(lb_info.Content) & zeichen2 & "B"
@@ -382,19 +382,19 @@ Partial Public Class MainWindow
 
                     lb_FiC_B.Content = "B-Fi:"
                     lb_FiC_B.FontSize = 17
-                    lb_Fi_B.Visibility = Not globale_methoden.Fi
-                    lb_FiC_B.Visibility = Not globale_methoden.Fi
+                    lb_Fi_B.Visibility = If(globale_methoden.Fi, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                    lb_FiC_B.Visibility = If(globale_methoden.Fi, Windows.Visibility.Visible, Windows.Visibility.Hidden)
                 Else
 
                     lb_FiC_B.Content = "Max-Min:"
                     lb_FiC_B.FontSize = 17
-                    lb_Fi_B.Visibility = Not globale_methoden.maxminusmin
-                    lb_FiC_B.Visibility = Not globale_methoden.maxminusmin
+                    lb_Fi_B.Visibility = If(globale_methoden.maxminusmin, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                    lb_FiC_B.Visibility = If(globale_methoden.maxminusmin, Windows.Visibility.Visible, Windows.Visibility.Hidden)
                 End If
 
-                lb_fi2_B.Visibility = Not globale_methoden.fi2
-                lb_fi2_Binfo.Visibility = Not globale_methoden.fi2
-                lb_fi2C_B.Visibility = Not globale_methoden.fi2
+                lb_fi2_B.Visibility = If(globale_methoden.fi2, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                lb_fi2_Binfo.Visibility = If(globale_methoden.fi2, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                lb_fi2C_B.Visibility = If(globale_methoden.fi2, Windows.Visibility.Visible, Windows.Visibility.Hidden)
             End If
         End If
 

@@ -52,7 +52,7 @@ Partial Public Class MainWindow
 
 
             Else
-                If cb_maxmin_man.IsChecked = False And rec_array(1, akt_wert) > min_Sum(0) Then
+                If cb_maxmin_man.IsChecked = False And rec_array(1, akt_wert) < min_Sum(0) Then
                     min_Sum(0) = rec_array(1, akt_wert)
                     min_Sum(1) = rec_array(0, akt_wert)
                 End If
@@ -183,7 +183,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub linreg()
+    Private Sub linreg() Handles cb_linreg.Click
         Dim x, i As Integer
 
         If cb_linreg.IsChecked = True Then

@@ -195,22 +195,6 @@ Partial Public Class MainWindow
     Dim trans_maxb As New TranslateTransform()
     Dim trans_minb As New TranslateTransform()
 
-    Friend WithEvents line_max_a As System.Windows.Shapes.Line
-
-    Friend WithEvents line_max_a2 As System.Windows.Shapes.Line
-
-    Friend WithEvents line_min_a As System.Windows.Shapes.Line
-
-    Friend WithEvents line_min_a2 As System.Windows.Shapes.Line
-
-    Friend WithEvents line_max_b As System.Windows.Shapes.Line
-
-    Friend WithEvents line_max_b2 As System.Windows.Shapes.Line
-
-    Friend WithEvents line_min_b As System.Windows.Shapes.Line
-
-    Friend WithEvents line_min_b2 As System.Windows.Shapes.Line
-
     Public Sub New()
         InitializeComponent()
         ' Each pair shares one TranslateTransform, so shifting that transform moves both lines of
