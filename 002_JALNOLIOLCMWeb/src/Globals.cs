@@ -30,7 +30,7 @@ namespace JALNOLIO_LCM_Web
         {
             path = INIPath;
             //Determine if there is a path to the file
-            string path_name = path.Substring(0, path.LastIndexOf(@"\"));
+            string path_name = path.Substring(0, path.LastIndexOf(Path.DirectorySeparatorChar));
             //If there is no path, then create it
             Directory.CreateDirectory(path_name);
         }
@@ -94,7 +94,7 @@ namespace JALNOLIO_LCM_Web
             {
                 // Without a configured folder, the parent of the current directory is used; Main
                 // sets that directory to the application folder.
-                returnValue = Path.GetFullPath(Path.Combine(Environment.CurrentDirectory, "..\\"));
+                returnValue = Path.GetFullPath(Path.Combine(Environment.CurrentDirectory, ".." + Path.DirectorySeparatorChar));
             }
             return returnValue;
         }

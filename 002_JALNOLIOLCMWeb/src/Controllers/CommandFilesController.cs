@@ -20,7 +20,7 @@ namespace JALNOLIO_LCM_Web.Controllers
         public JsonResult Get()
         {
             // The commands folder must exist, or GetFiles throws.
-            string[] files = Directory.GetFiles(MOSCALCMFolder + @"\LCMCommands", "*.mlc");
+            string[] files = Directory.GetFiles(Path.Combine(MOSCALCMFolder, "LCMCommands"), "*.mlc");
             string returnValue = "";
             foreach (string file in files)
             {

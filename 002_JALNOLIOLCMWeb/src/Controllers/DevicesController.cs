@@ -32,7 +32,7 @@ namespace JALNOLIO_LCM_Web.Controllers
             DataTable table = new DataTable();
             // The database file is always JALNOLIO_LCM.db directly inside the folder from
             // Globals.JALNOLIOPath(); every action here opens its own short-lived connection.
-            string sqlDataSource = "NoWCHAR = true; Data Source = " + MOSCALCMFolder + "\\JALNOLIO_LCM.db";
+            string sqlDataSource = "NoWCHAR = true; Data Source = " + Path.Combine(MOSCALCMFolder, "JALNOLIO_LCM.db");
             SQLiteDataReader myReader;
             using (SQLiteConnection myCon = new SQLiteConnection(sqlDataSource))
             {
@@ -62,7 +62,7 @@ namespace JALNOLIO_LCM_Web.Controllers
                             values (null,@HostName,@CommonName,@SerialNumber,@CommandFile,@Auto)";
 
             DataTable table = new DataTable();
-            string sqlDataSource = "NoWCHAR = true; Data Source = " + MOSCALCMFolder + "\\JALNOLIO_LCM.db";
+            string sqlDataSource = "NoWCHAR = true; Data Source = " + Path.Combine(MOSCALCMFolder, "JALNOLIO_LCM.db");
             SQLiteDataReader myReader;
             using (SQLiteConnection myCon = new SQLiteConnection(sqlDataSource))
             {
@@ -101,7 +101,7 @@ namespace JALNOLIO_LCM_Web.Controllers
                             where DeviceID=@DeviceID";
 
             DataTable table = new DataTable();
-            string sqlDataSource = "NoWCHAR = true; Data Source = " + MOSCALCMFolder + "\\JALNOLIO_LCM.db";
+            string sqlDataSource = "NoWCHAR = true; Data Source = " + Path.Combine(MOSCALCMFolder, "JALNOLIO_LCM.db");
             SQLiteDataReader myReader;
             string result = "";
             using (SQLiteConnection myCon = new SQLiteConnection(sqlDataSource))
@@ -199,7 +199,7 @@ namespace JALNOLIO_LCM_Web.Controllers
                                 }
                                 else
                                 {
-                                    IniFile varWinSCPIniFile = new IniFile(MOSCALCMFolder + "\\JALNOLIO_LCM_Service.ini");
+                                    IniFile varWinSCPIniFile = new IniFile(Path.Combine(MOSCALCMFolder, "JALNOLIO_LCM_Service.ini"));
                                     // The ini value must be written before the task starts,
                                     // because the started job reads NextRunOnlyFor to limit its
                                     // run to this one common name.
@@ -259,7 +259,7 @@ namespace JALNOLIO_LCM_Web.Controllers
             string query = @"delete from LCMDevices where DeviceID=@DeviceID";
 
             DataTable table = new DataTable();
-            string sqlDataSource = "NoWCHAR = true; Data Source = " + MOSCALCMFolder + "\\JALNOLIO_LCM.db";
+            string sqlDataSource = "NoWCHAR = true; Data Source = " + Path.Combine(MOSCALCMFolder, "JALNOLIO_LCM.db");
             SQLiteDataReader myReader;
             using (SQLiteConnection myCon = new SQLiteConnection(sqlDataSource))
             {

@@ -147,7 +147,7 @@ namespace JALNOLIO_LCM_Web.Controllers
                 return new JsonResult(erroMessage);
             }
 
-            IniFile wsini = new IniFile(MOSCALCMFolder + "\\JALNOLIO_LCM_Service.ini");
+            IniFile wsini = new IniFile(Path.Combine(MOSCALCMFolder, "JALNOLIO_LCM_Service.ini"));
 
             /****************************************/
             /* Set JALNOLIO-LCM database for new task, */
@@ -208,7 +208,7 @@ namespace JALNOLIO_LCM_Web.Controllers
                         // Task is ready. Alter global data
                         if (request.Authentication != null && request.Authentication.Count>0)
                         {
-                            IniFile wssini = new IniFile(MOSCALCMFolder + "\\SELDARIO.ini");
+                            IniFile wssini = new IniFile(Path.Combine(MOSCALCMFolder, "SELDARIO.ini"));
 
                             string wsuser = request.Authentication[0].UserAuthUsername;
                             // Each value is written only when it differs from what is stored, so
@@ -569,7 +569,7 @@ namespace JALNOLIO_LCM_Web.Controllers
             }
 
             // Namen der Kommandodateien sammeln
-            string[] mlcFiles = Directory.GetFiles(MOSCALCMFolder + "\\LCMCommands", "*.mlc");
+            string[] mlcFiles = Directory.GetFiles(Path.Combine(MOSCALCMFolder, "LCMCommands"), "*.mlc");
             string retval = "";
 
             foreach (string file in mlcFiles)

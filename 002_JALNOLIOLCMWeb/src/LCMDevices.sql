@@ -1,0 +1,28 @@
+-- LCMDevices: the device table of JALNOLIO_LCM.db, JALNOLIO_LCM_Empty.db and each <TaskID>.db,
+-- with the columns DevicesController and EMCController read and write.
+CREATE TABLE IF NOT EXISTS LCMDevices (
+    DeviceID          INTEGER PRIMARY KEY,
+    HostName          TEXT,
+    CommonName        TEXT,
+    SerialNumber      TEXT,
+    CommandFile       TEXT,
+    DeviceType        TEXT,
+    Auto              BOOLEAN,
+    Status            INTEGER DEFAULT 0,
+    CertDateTLS       TEXT,
+    CertNameTLS       TEXT,
+    CertDate802       TEXT,
+    CertName802       TEXT,
+    LastContact       TEXT,
+    ActualCommand     TEXT,
+    ActualCommandNo   INTEGER DEFAULT 0,
+    CommandStatus     TEXT,
+    CommandHandle     INTEGER DEFAULT 0,
+    WorkingOn         TEXT,
+    ErrorCounter      INTEGER DEFAULT 0,
+    LMErrorCounter    INTEGER DEFAULT 0,
+    FinalErrorCounter INTEGER DEFAULT 0,
+    ErrorTime         TEXT,
+    LastSSLCertCheck  TEXT,
+    Last802CertCheck  TEXT
+);
