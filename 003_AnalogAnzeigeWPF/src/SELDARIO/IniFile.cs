@@ -23,7 +23,7 @@ namespace SELDARIO
         public IniFile(string INIPath)
         {
             path = INIPath;
-            string dir = path.Substring(0, path.LastIndexOf("\\"));
+            string dir = path.Substring(0, path.LastIndexOf(Path.DirectorySeparatorChar));
             Directory.CreateDirectory(dir);
         }
 
