@@ -117,9 +117,9 @@ class Device
             case "/keymanage.cgi": return KeyManage(sid, action, q);
             case "/keymanagecsrgen.cgi": return CsrGen(sid, action, q);
             case "/keymanagecsrinst.cgi": return CsrInst(sid, body, req.ContentType);
-            case "/keymanageinst.cgi": return TempUpload(sid, body, req.ContentType, keyTemp, "/keymanage.cgi?Action=GET_KEYREG", false);
+            case "/keymanageinst.cgi": return TempUpload(sid, body, req.ContentType, keyTemp, "/keymanage.cgi?Action=GET_KEYREG", false) ?? KeyManage(sid, "GET_KEYREG", q);
             case "/camanage.cgi": return CaManage(sid, action, q);
-            case "/camanageinst.cgi": return TempUpload(sid, body, req.ContentType, caTemp, "/camanage.cgi?Action=GET_KEYREG", true);
+            case "/camanageinst.cgi": return TempUpload(sid, body, req.ContentType, caTemp, "/camanage.cgi?Action=GET_KEYREG", true) ?? CaManage(sid, "GET_KEYREG", q);
             case "/netssl.cgi":
                 if (action == "GO_KEYSETUSE_SSL") return SetUse(sid, q["KeyID"], 1);
                 return Page(sid, "SSL Settings", "Key used for SSL: " + HttpUtility.HtmlEncode(keys.FirstOrDefault(k => (k.Use & 1) == 1)?.Name ?? "-"));
@@ -372,7 +372,7 @@ class Device
         if (!parts.TryGetValue("KeyFile", out var file) || file.FileName == "") return Redirect(back, sid, "Select a file.");
         if (isCert && LoadCert(file.Data) == null) return Redirect(back, sid, "The certificate file is invalid.");
         store[file.FileName.ToLowerInvariant()] = file.Data;
-        return Redirect(back);
+        return null;   // stored: the caller answers the file list itself, without a redirect
     }
 
     static string TempName(Dictionary<string, byte[]> store, string fileName)

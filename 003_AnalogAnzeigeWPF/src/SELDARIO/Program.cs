@@ -29,6 +29,9 @@ namespace SELDARIO
             };
 
             Application.Run(new MainForm());
+            // The engine's dispose in OnFormClosing can't resume once the message loop has ended;
+            // under Mono the process would then wait for Playwright's driver for ever.
+            Environment.Exit(0);
         }
     }
 }

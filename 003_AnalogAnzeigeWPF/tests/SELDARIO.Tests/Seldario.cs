@@ -44,6 +44,44 @@ namespace SELDARIO.Tests
         }
 
         /// <summary>
+        /// Runs command against the device stand-in (host 127.0.0.1, login method 0) with the
+        /// further arguments p, and returns the result SELDARIO wrote for it.
+        /// </summary>
+        public static string Job(string command, string p = "")
+        {
+            Run("01;0;" + command + ";127.0.0.1" + (p == "" ? "" : ";" + p));
+            return Result("127.0.0.1", command);
+        }
+
+        /// <summary>
+        /// Runs openssl in SELDARIO's folder (CertificateBasePath is "."), such as to sign a CSR
+        /// by a test CA made there.
+        /// </summary>
+        public static void Openssl(string arguments)
+        {
+            var psi = new ProcessStartInfo("openssl", arguments) { WorkingDirectory = Dir, UseShellExecute = false, RedirectStandardError = true };
+            using (var p = Process.Start(psi))
+            {
+                string err = p.StandardError.ReadToEnd();
+                p.WaitForExit();
+                if (p.ExitCode != 0) throw new InvalidOperationException("openssl " + arguments + ": " + err);
+            }
+        }
+
+        /// <summary>
+        /// Makes the test CA (ca.pem, ca.key) in SELDARIO's folder, requests a CSR for cn (saved as
+        /// cn.pem), signs it by that CA as cn.cer and installs it: the device then holds a key named
+        /// Globals.CreateCertName(cn) with its certificate.
+        /// </summary>
+        public static void CertificateFromCsr(string cn)
+        {
+            Openssl("req -x509 -newkey rsa:2048 -nodes -keyout ca.key -out ca.pem -subj /CN=SELDARIO-Test-CA -days 30");
+            Assert.Equal("Successfully requested CSR.", Job("RequestCSR", cn + ".pem;" + cn + "#DE#Bayern#Muenchen#JALNOLIO#IT"));
+            Openssl("x509 -req -in " + cn + ".pem -CA ca.pem -CAkey ca.key -CAcreateserial -days 30 -out " + cn + ".cer");
+            Assert.Equal("Successfully installed certificate from CSR.", Job("InstallCertificateFromCSR", cn + ".cer"));
+        }
+
+        /// <summary>
         /// The value of key under [section] in WS2Result.ini, or null.
         /// </summary>
         public static string Result(string section, string key)
