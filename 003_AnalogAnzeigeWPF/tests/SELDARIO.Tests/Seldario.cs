@@ -20,19 +20,28 @@ namespace SELDARIO.Tests
             "..", "..", "..", "..", "..", "src", "SELDARIO", "bin", "Debug", "net48"));
 
         /// <summary>
-        /// Runs one job to its end and returns the exit code. Old results and logs go first.
+        /// Starts SELDARIO.exe with the argument, or with none when it is null. Old results and
+        /// logs go first.
         /// </summary>
-        public static int Run(string argument, int timeoutMs = 120000)
+        public static Process Start(string argument)
         {
             File.Delete(Path.Combine(Dir, "WS2Result.ini"));
             if (Directory.Exists(Path.Combine(Dir, "Logs"))) Directory.Delete(Path.Combine(Dir, "Logs"), true);
 
-            var psi = new ProcessStartInfo("mono", "SELDARIO.exe \"" + argument + "\"")
+            var psi = new ProcessStartInfo("mono", "SELDARIO.exe" + (argument == null ? "" : " \"" + argument + "\""))
             {
                 WorkingDirectory = Dir,
                 UseShellExecute = false,
             };
-            using (var p = Process.Start(psi))
+            return Process.Start(psi);
+        }
+
+        /// <summary>
+        /// Runs one job to its end and returns the exit code.
+        /// </summary>
+        public static int Run(string argument, int timeoutMs = 120000)
+        {
+            using (var p = Start(argument))
             {
                 if (!p.WaitForExit(timeoutMs))
                 {
