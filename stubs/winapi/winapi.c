@@ -12,9 +12,10 @@
  * as Windows does: sections and keys match ignoring case and surrounding blanks, values are
  * trimmed and lose enclosing quotes, the default comes back when the file or key is missing,
  * file and section are created on write, a NULL string deletes the key and a NULL key the
- * section, a NULL section/key reads the list of section/key names. '\' is accepted as a path
- * separator; a relative name is taken from the current directory (Windows would look in its
- * own folder). Strings are UTF-8; new lines end in CRLF, other lines are kept as they are.
+ * section. Reading needs a section and a key: the callers always name both, so the lists of
+ * names Windows gives for NULL are not served. '\' is accepted as a path separator; a relative
+ * name is taken from the current directory (Windows would look in its own folder). Strings are
+ * UTF-8; new lines end in CRLF, other lines are kept as they are.
  */
 #define _GNU_SOURCE
 #include <errno.h>
@@ -261,25 +262,6 @@ static uint32_t copy_value(char *out, uint32_t size, const char *src, size_t n)
     return (uint32_t)n;
 }
 
-/* Appends one name to a double-NUL-terminated list; returns 0 once the buffer is full. */
-static int add_name(char *out, uint32_t size, uint32_t *used, const char *name, size_t n, uint32_t *ret)
-{
-    if (*used + n + 2 > size) {
-        /* Too small: the last name is cut and followed by two NULs, Windows returns size - 2. */
-        size_t fit = *used + 2 <= size ? size - 2 - *used : 0;
-        memcpy(out + *used, name, fit);
-        out[size - 2] = 0; out[size - 1] = 0;
-        *ret = size - 2;
-        return 0;
-    }
-    memcpy(out + *used, name, n);
-    *used += (uint32_t)n;
-    out[(*used)++] = 0;
-    out[*used] = 0;
-    *ret = *used;
-    return 1;
-}
-
 uint32_t GetPrivateProfileString(const char *lpAppName, const char *lpKeyName, const char *lpDefault,
                                  char *lpReturnedString, uint32_t nSize, const char *lpFileName)
 {
@@ -300,38 +282,12 @@ uint32_t GetPrivateProfileString(const char *lpAppName, const char *lpKeyName, c
         close(fd);
     }
 
-    uint32_t ret = 0, used = 0;
-    Line l;
-    if (nSize >= 2) lpReturnedString[1] = 0;
-    lpReturnedString[0] = 0;
-
-    if (!lpAppName) {
-        /* All section names. */
-        if (nSize < 2) { free(buf); return 0; }
-        for (size_t pos = 0; buf && parse_line(buf, size, pos, &l); pos = l.next)
-            if (l.is_section && !add_name(lpReturnedString, nSize, &used, l.name, l.name_len, &ret))
-                break;
-        free(buf);
-        return ret;
-    }
-
     const char *sec = lpAppName;
     size_t sec_len = strlen(sec);
     trim(&sec, &sec_len);
     size_t head, body, after;
     int found = buf && find_section(buf, size, sec, sec_len, &head, &body, &after);
-
-    if (!lpKeyName) {
-        /* All key names of the section; the default if there are none. */
-        if (found && nSize >= 2) {
-            for (size_t pos = body; pos < after && parse_line(buf, after, pos, &l); pos = l.next)
-                if (is_key(&l) && !add_name(lpReturnedString, nSize, &used, l.name, l.name_len, &ret))
-                    break;
-        }
-        if (ret == 0) ret = copy_value(lpReturnedString, nSize, def, def_len);
-        free(buf);
-        return ret;
-    }
+    Line l;
 
     const char *key = lpKeyName;
     size_t key_len = strlen(key);
@@ -350,7 +306,7 @@ uint32_t GetPrivateProfileString(const char *lpAppName, const char *lpKeyName, c
             }
         }
     }
-    ret = copy_value(lpReturnedString, nSize, val, val_len);
+    uint32_t ret = copy_value(lpReturnedString, nSize, val, val_len);
     free(buf);
     return ret;
 }

@@ -342,20 +342,7 @@ namespace SELDARIO
 
         public static async Task<bool> SetCheckboxValueAsync(IPage page, string selector, bool value)
         {
-            try
-            {
-                return await page.EvaluateAsync<bool>("a => {" + FieldJs + @"
-                    const e = document.querySelector(a.s);
-                    if (!e) return false;
-                    setv([e], a.v);
-                    return true;
-                }", new { s = selector, v = value });
-            }
-            catch (Exception ex)
-            {
-                Logger.Log("Checkbox '" + selector + "' not set: " + ex.Message.Split('\n')[0]);
-                return false;
-            }
+            return await SetElementValueAsync(page, selector, value ? "true" : "false");
         }
 
         /// <summary>
@@ -433,7 +420,7 @@ namespace SELDARIO
         /// Polls cond every 100 ms until it is true or timeoutMs has passed; errors (such as a
         /// navigation replacing the page) count as false.
         /// </summary>
-        private static async Task<bool> PollAsync(Func<Task<bool>> cond, int timeoutMs)
+        internal static async Task<bool> PollAsync(Func<Task<bool>> cond, int timeoutMs)
         {
             var end = DateTime.UtcNow.AddMilliseconds(timeoutMs);
             while (true)

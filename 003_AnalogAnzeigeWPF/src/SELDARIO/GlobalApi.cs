@@ -12,17 +12,9 @@ namespace SELDARIO
         /// </summary>
         public static async Task<bool> WaitUntilUrlNotContainsAsync(IPage page, string text)
         {
-            var end = DateTime.UtcNow.AddSeconds(30);
-            while (page.Url.IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0)
-            {
-                if (DateTime.UtcNow >= end)
-                {
-                    Logger.Log("URL still contains '" + text + "': " + page.Url);
-                    return false;
-                }
-                await Task.Delay(100);
-            }
-            return true;
+            bool ok = await FH.PollAsync(() => Task.FromResult(page.Url.IndexOf(text, StringComparison.OrdinalIgnoreCase) < 0), 30000);
+            if (!ok) Logger.Log("URL still contains '" + text + "': " + page.Url);
+            return ok;
         }
     }
 }
