@@ -16,10 +16,10 @@ namespace JALNOLIO_LCM_Web.Tests
         {
             var r = s.Call(HttpMethod.Post, "api/Devices", new { HostName = "127.0.0.1", CommonName = commonName, SerialNumber = "SN " + commonName, CommandFile = "Std", Auto = true }, s.Admin);
             Assert.Equal("Device inserted successfully", r.Text);
-            return Convert.ToInt32(Server.Rows(db, $"select DeviceID from LCMDevices where CommonName='{commonName}'").Single()["DeviceID"]);
+            return Convert.ToInt32(Server.Rows(db, "select DeviceID from LCMDevices where CommonName=?", commonName).Single()["DeviceID"]);
         }
 
-        Dictionary<string, object> Row(int id) => Server.Rows(db, "select * from LCMDevices where DeviceID=" + id).Single();
+        Dictionary<string, object> Row(int id) => Server.Rows(db, "select * from LCMDevices where DeviceID=?", id).Single();
 
         [Fact]
         public void Login_GivesAdminAndUserTokens_WrongPasswordOrNoTokenGets401()
@@ -80,7 +80,7 @@ namespace JALNOLIO_LCM_Web.Tests
         public void Put_ResetCommand_ZeroesCountersAndSetsStatus5()
         {
             int id = Insert("errored");
-            Server.Exec(db, $"update LCMDevices set ErrorCounter=3, LMErrorCounter=2, FinalErrorCounter=1, Status=6, CommandStatus='Error.' where DeviceID={id}");
+            Server.Exec(db, "update LCMDevices set ErrorCounter=3, LMErrorCounter=2, FinalErrorCounter=1, Status=6, CommandStatus='Error.' where DeviceID=?", id);
             var r = s.Call(HttpMethod.Put, "api/Devices", new { DeviceID = id, ResetCommand = true }, s.Admin);
             Assert.Equal("Device updated successfully", r.Text);
             var row = Row(id);
@@ -93,7 +93,7 @@ namespace JALNOLIO_LCM_Web.Tests
             int id = Insert("delete-me");
             Assert.Equal(HttpStatusCode.Forbidden, s.Call(HttpMethod.Delete, "api/Devices/" + id, token: s.User).Status);
             Assert.Equal("Device deleted successfully", s.Call(HttpMethod.Delete, "api/Devices/" + id, token: s.Admin).Text);
-            Assert.Empty(Server.Rows(db, "select * from LCMDevices where DeviceID=" + id));
+            Assert.Empty(Server.Rows(db, "select * from LCMDevices where DeviceID=?", id));
         }
 
         [Fact]

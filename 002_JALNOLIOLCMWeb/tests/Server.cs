@@ -145,12 +145,14 @@ namespace JALNOLIO_LCM_Web.Tests
         }
 
         // ---- Files ----
-        public static List<Dictionary<string, object>> Rows(string db, string sql)
+        /// <summary>Runs sql with its ? placeholders bound to values, in order.</summary>
+        public static List<Dictionary<string, object>> Rows(string db, string sql, params object[] values)
         {
             var rows = new List<Dictionary<string, object>>();
             using var con = new SQLiteConnection("Data Source=" + db);
             con.Open();
             using var cmd = new SQLiteCommand(sql, con);
+            foreach (var v in values) cmd.Parameters.Add(new SQLiteParameter { Value = v });
             using var r = cmd.ExecuteReader();
             while (r.Read())
             {
@@ -161,11 +163,12 @@ namespace JALNOLIO_LCM_Web.Tests
             return rows;
         }
 
-        public static void Exec(string db, string sql)
+        public static void Exec(string db, string sql, params object[] values)
         {
             using var con = new SQLiteConnection("Data Source=" + db);
             con.Open();
             using var cmd = new SQLiteCommand(sql, con);
+            foreach (var v in values) cmd.Parameters.Add(new SQLiteParameter { Value = v });
             cmd.ExecuteNonQuery();
         }
 

@@ -15,7 +15,7 @@ namespace JALNOLIO_LCM_Web.Tests
         int Device(string commonName)
         {
             s.Call(HttpMethod.Post, "api/Devices", new { HostName = "127.0.0.1", CommonName = commonName, SerialNumber = "1", CommandFile = "Std", Auto = true }, s.Admin);
-            return Convert.ToInt32(Server.Rows(Path.Combine(s.Data, "JALNOLIO_LCM.db"), $"select DeviceID from LCMDevices where CommonName='{commonName}'").Single()["DeviceID"]);
+            return Convert.ToInt32(Server.Rows(Path.Combine(s.Data, "JALNOLIO_LCM.db"), "select DeviceID from LCMDevices where CommonName=?", commonName).Single()["DeviceID"]);
         }
 
         [Fact]

@@ -86,7 +86,7 @@ namespace JALNOLIO_LCM_Web.Controllers
             // never the request that is processed.
             JToken token = JToken.FromObject(request);
             // ToList takes a snapshot first, because values are replaced while iterating.
-            foreach (JProperty property in ((token as JContainer)?.Descendants() ?? Enumerable.Empty<JToken>()).OfType<JProperty>().ToList())
+            foreach (JProperty property in ((JContainer)token).Descendants().OfType<JProperty>().ToList())
             {
                 // Any string property whose name contains "pass" in any case is masked, for
                 // example UserAuthPass, SystemManagerPass, PasswordAuthPass and DomainAuthPass.
