@@ -228,30 +228,22 @@ namespace SELDARIO
 
         public static async Task<bool> FillAndSubmitFormAndWaitAsync(IPage page, string formName, Dictionary<string, string> values, bool submit = true)
         {
-            return await FillFormAsync(page, formName, values, null, null, false, 30000, submit, false, null, submit);
+            return await FillFormAsync(page, formName, values, 30000, submit);
         }
 
         /// <summary>
-        /// Fills the form's fields (values), ticks or clears checkboxes, picks select options, and
-        /// submits it. addMissingFields adds hidden inputs for fields the form lacks; with
-        /// waitForNavigation the new page's load is waited for, then waitForSelector if given.
+        /// Fills the form's fields (values) and submits it, waiting for the new page's load. The
+        /// callers pass no checkboxes, select options or other options than the timeout.
         /// </summary>
         public static async Task<bool> FillAndSubmitFormWithOptionsAndWaitAsync(IPage page, string formName, Dictionary<string, string> values,
             Dictionary<string, bool> checkboxes = null, Dictionary<string, string> selectOptions = null, bool addMissingFields = false,
             int timeoutMs = 30000, bool waitForNavigation = true, bool throwOnError = false, string waitForSelector = null)
         {
-            return await FillFormAsync(page, formName, values, checkboxes, selectOptions, addMissingFields, timeoutMs, waitForNavigation, throwOnError, waitForSelector, true);
+            return await FillFormAsync(page, formName, values, timeoutMs, true);
         }
 
-        private static async Task<bool> FillFormAsync(IPage page, string formName, Dictionary<string, string> values,
-            Dictionary<string, bool> checkboxes, Dictionary<string, string> selectOptions, bool addMissingFields,
-            int timeoutMs, bool waitForNavigation, bool throwOnError, string waitForSelector, bool submit)
+        private static async Task<bool> FillFormAsync(IPage page, string formName, Dictionary<string, string> values, int timeoutMs, bool submit)
         {
-            var all = new Dictionary<string, string>();
-            if (values != null) foreach (var kv in values) all[kv.Key] = kv.Value;
-            if (selectOptions != null) foreach (var kv in selectOptions) all[kv.Key] = kv.Value;
-            if (checkboxes != null) foreach (var kv in checkboxes) all[kv.Key] = kv.Value ? "true" : "false";
-
             string missing;
             try
             {
@@ -260,23 +252,20 @@ namespace SELDARIO
                     if (!f || f === document) return null;
                     const missing = [];
                     for (const k of Object.keys(a.v)) {
-                        let els = field(f, k);
-                        if (!els.length && a.add) { const i = document.createElement('input'); i.type = 'hidden'; i.name = k; f.appendChild(i); els = [i]; }
+                        const els = field(f, k);
                         if (!els.length) { missing.push(k); continue; }
                         setv(els, a.v[k]);
                     }
                     return missing.join(',');
-                }", new { n = formName, v = all, add = addMissingFields });
+                }", new { n = formName, v = values });
             }
             catch (Exception ex)
             {
-                if (throwOnError) throw;
                 Logger.Log("Form '" + formName + "' not filled: " + ex.Message.Split('\n')[0]);
                 return false;
             }
             if (missing == null)
             {
-                if (throwOnError) throw new PlaywrightException("Form '" + formName + "' not found.");
                 Logger.Log("Form '" + formName + "' not found.");
                 return false;
             }
@@ -284,17 +273,12 @@ namespace SELDARIO
                 Logger.Log("Form '" + formName + "' has no field(s) " + missing + ".");
 
             if (!submit) return true;
-
-            bool ok = await SubmitAsync(page, formName, timeoutMs, waitForNavigation);
-            if (ok && !string.IsNullOrEmpty(waitForSelector))
-                ok = await WaitForElementAsync(page, waitForSelector, timeoutMs);
-            if (!ok && throwOnError) throw new PlaywrightException("Form '" + formName + "' not submitted.");
-            return ok;
+            return await SubmitAsync(page, formName, timeoutMs);
         }
 
         public static async Task<bool> SubmitFormAndWaitAsync(IPage page, string formName)
         {
-            return await SubmitAsync(page, formName, 30000, true);
+            return await SubmitAsync(page, formName, 30000);
         }
 
         public static async Task<string> GetFormFieldValueAsync(IPage page, string formName, string fieldName, bool throwOnError = false)
@@ -474,19 +458,13 @@ namespace SELDARIO
             }
         }
 
-        private static async Task<bool> SubmitAsync(IPage page, string formName, int timeoutMs, bool waitForNavigation)
+        private static async Task<bool> SubmitAsync(IPage page, string formName, int timeoutMs)
         {
-            Func<Task> submit = async () =>
+            return await RunAndSettleAsync(page, async () =>
             {
                 bool found = await page.EvaluateAsync<bool>("n => { const f = document.forms[n]; if (!f) return false; HTMLFormElement.prototype.submit.call(f); return true; }", formName);
                 if (!found) throw new PlaywrightException("Form '" + formName + "' not found.");
-            };
-            if (!waitForNavigation)
-            {
-                try { await submit(); return true; }
-                catch (Exception ex) { Logger.Log("Submit of '" + formName + "' failed: " + ex.Message.Split('\n')[0]); return false; }
-            }
-            return await RunAndSettleAsync(page, submit, "Submit of '" + formName + "'", timeoutMs);
+            }, "Submit of '" + formName + "'", timeoutMs);
         }
 
         /// <summary>

@@ -101,28 +101,7 @@ namespace SELDARIO
             }
             else
             {
-                // ---------- Default: the keymanage.cgi family ----------
-                // What the device's login pages must offer for this branch:
-                //  - GET {HTTPStartCall}://{host}:{StartPort}/ answers the login page (200) with
-                //    <title>Remote UI: Login: {model}</title> and one
-                //    <form name="LoginForm" method="post" action="/login.cgi"> holding the inputs of
-                //    the device's login mode: USERNAME (text: System Manager ID or user name) and
-                //    PASSWORD (password: PIN or password); PASSWORD alone for a password-only login;
-                //    DOMAIN (text) in addition for a domain login. The start page must not contain
-                //    "Lexmark" or "/rps/", and its text must not name a model of PlatformDetector's NCA
-                //    list (those are the other branches).
-                //  - POST /login.cgi (form fields as above): right values set a session cookie and
-                //    redirect (303) to the top page /portal.cgi; wrong values answer the login page
-                //    again (LoginForm still there).
-                //  - GET /portal.cgi: <title>Remote UI: Portal: {model}</title>, the model being one
-                //    GetDeviceTypeAsync knows (LBP..., MF..., iR...), and "Serial Number: {serial}" on
-                //    one line of its text (e.g. <td>Serial Number: XYZ01234</td>).
-                //  - Every page needs the session cookie; the jobs' pages are then read as
-                //    document.body.innerHTML (FH.GetInnerHTMLAsync), so their scripts such as
-                //    disp_KeyInfo(...) sit in <body>; "javascript:..." calls (load_certdetail('ID'))
-                //    run as global functions of the page.
-                //  - SELDARIO.ini as shipped: Username=7654321, Password=7654321 (encrypted), so
-                //    method 0 logs in with USERNAME=7654321, PASSWORD=7654321 as method 1.
+                // ---------- Default: the keymanage.cgi family: the form LoginForm, then the portal page ----------
                 Globals.iRType = "LBP";
                 Globals.HTTPCall = baseUrl;
                 result = await FormLogonAsync(page, baseUrl + "/", "LoginForm");
