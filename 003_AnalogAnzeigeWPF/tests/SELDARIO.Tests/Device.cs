@@ -29,8 +29,11 @@ namespace SELDARIO.Tests
             proc = Process.Start(psi);
             proc.OutputDataReceived += (s, e) => { lock (output) output.AppendLine(e.Data); };
             proc.BeginOutputReadLine();
+            // Its first line comes once it listens. A connection made while its HttpListener starts
+            // would crash .NET's listener (ArgumentNullException in HttpEndPointListener), so the
+            // port is not probed here.
             var end = DateTime.UtcNow.AddSeconds(30);
-            while (!Seldario.Listening(8000))
+            while (!Output.Contains("Device stand-in ("))
             {
                 if (proc.HasExited || DateTime.UtcNow > end) throw new InvalidOperationException("The device stand-in did not start.");
                 Thread.Sleep(200);
