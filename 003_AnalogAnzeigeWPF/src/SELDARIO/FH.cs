@@ -303,7 +303,28 @@ namespace SELDARIO
 
         public static async Task<bool> SetFormFieldValueAsync(IPage page, string formName, string fieldName, string value, bool throwOnError = false)
         {
-            return await SetFieldAsync(page, formName, fieldName, value, throwOnError);
+            try
+            {
+                bool ok = await page.EvaluateAsync<bool>("a => {" + FieldJs + @"
+                    const f = form(a.n);
+                    if (!f) return false;
+                    const els = field(f, a.k);
+                    if (!els.length) return false;
+                    setv(els, a.v);
+                    return true;
+                }", new { n = formName, k = fieldName, v = value });
+                if (!ok)
+                {
+                    if (throwOnError) throw new PlaywrightException("Field '" + fieldName + "' not found in form '" + formName + "'.");
+                    Logger.Log("Field '" + fieldName + "' not found in form '" + formName + "'.");
+                }
+                return ok;
+            }
+            catch (Exception ex) when (!throwOnError)
+            {
+                Logger.Log("Field '" + fieldName + "' not set: " + ex.Message.Split('\n')[0]);
+                return false;
+            }
         }
 
         public static async Task<bool> GetCheckboxValueAsync(IPage page, string selector)
@@ -334,7 +355,7 @@ namespace SELDARIO
         /// </summary>
         public static async Task<bool> SetCheckboxValueAsync(IPage page, string formName, string fieldName, bool value, bool throwOnError = false)
         {
-            return await SetFieldAsync(page, formName, fieldName, value ? "true" : "false", throwOnError);
+            return await SetFormFieldValueAsync(page, formName, fieldName, value ? "true" : "false", throwOnError);
         }
 
         /// <summary>
@@ -429,32 +450,6 @@ namespace SELDARIO
                 catch { }
                 if (DateTime.UtcNow >= end) return null;
                 await Task.Delay(100);
-            }
-        }
-
-        private static async Task<bool> SetFieldAsync(IPage page, string formName, string fieldName, string value, bool throwOnError)
-        {
-            try
-            {
-                bool ok = await page.EvaluateAsync<bool>("a => {" + FieldJs + @"
-                    const f = form(a.n);
-                    if (!f) return false;
-                    const els = field(f, a.k);
-                    if (!els.length) return false;
-                    setv(els, a.v);
-                    return true;
-                }", new { n = formName, k = fieldName, v = value });
-                if (!ok)
-                {
-                    if (throwOnError) throw new PlaywrightException("Field '" + fieldName + "' not found in form '" + formName + "'.");
-                    Logger.Log("Field '" + fieldName + "' not found in form '" + formName + "'.");
-                }
-                return ok;
-            }
-            catch (Exception ex) when (!throwOnError)
-            {
-                Logger.Log("Field '" + fieldName + "' not set: " + ex.Message.Split('\n')[0]);
-                return false;
             }
         }
 
