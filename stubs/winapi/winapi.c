@@ -11,11 +11,11 @@
  * Profile strings: GetPrivateProfileString and WritePrivateProfileString work on the INI file
  * as Windows does: sections and keys match ignoring case and surrounding blanks, values are
  * trimmed and lose enclosing quotes, the default comes back when the file or key is missing,
- * file and section are created on write, a NULL string deletes the key and a NULL key the
- * section. Reading needs a section and a key: the callers always name both, so the lists of
- * names Windows gives for NULL are not served. '\' is accepted as a path separator; a relative
- * name is taken from the current directory (Windows would look in its own folder). Strings are
- * UTF-8; new lines end in CRLF, other lines are kept as they are.
+ * file and section are created on write, and a NULL string deletes the key. Reading and writing
+ * need a section and a key: the callers always name both, so the lists of names Windows gives for
+ * NULL and the deleting of a whole section are not served. '\' is accepted as a path separator;
+ * a relative name is taken from the current directory (Windows would look in its own folder).
+ * Strings are UTF-8; new lines end in CRLF, other lines are kept as they are.
  */
 #define _GNU_SOURCE
 #include <errno.h>
@@ -238,7 +238,7 @@ static char *read_all(int fd, size_t *size)
 
 /* Finds section [sec]: *body is where its lines begin, *after where the next section begins. */
 static int find_section(const char *buf, size_t size, const char *sec, size_t sec_len,
-                        size_t *head, size_t *body, size_t *after)
+                        size_t *body, size_t *after)
 {
     Line l;
     int in = 0;
@@ -246,7 +246,7 @@ static int find_section(const char *buf, size_t size, const char *sec, size_t se
         if (!l.is_section) continue;
         if (in) { *after = l.start; return 1; }
         if (same_name(l.name, l.name_len, sec, sec_len)) {
-            in = 1; *head = l.start; *body = l.next;
+            in = 1; *body = l.next;
         }
     }
     if (in) *after = size;
@@ -285,8 +285,8 @@ uint32_t GetPrivateProfileString(const char *lpAppName, const char *lpKeyName, c
     const char *sec = lpAppName;
     size_t sec_len = strlen(sec);
     trim(&sec, &sec_len);
-    size_t head, body, after;
-    int found = buf && find_section(buf, size, sec, sec_len, &head, &body, &after);
+    size_t body, after;
+    int found = buf && find_section(buf, size, sec, sec_len, &body, &after);
     Line l;
 
     const char *key = lpKeyName;
@@ -328,13 +328,12 @@ static char *replace_range(const char *buf, size_t size, size_t from, size_t to,
 int64_t WritePrivateProfileString(const char *lpAppName, const char *lpKeyName, const char *lpString,
                                   const char *lpFileName)
 {
-    if (!lpAppName || !lpFileName) return 0;
+    if (!lpAppName || !lpKeyName || !lpFileName) return 0;
     char *path = unix_path(lpFileName);
     if (!path) return 0;
-    int deleting = !lpKeyName || !lpString;
-    int fd = open(path, deleting ? O_RDWR : O_RDWR | O_CREAT, 0666);
+    int fd = open(path, lpString ? O_RDWR | O_CREAT : O_RDWR, 0666);
     free(path);
-    if (fd < 0) return deleting && errno == ENOENT; /* nothing to delete */
+    if (fd < 0) return !lpString && errno == ENOENT; /* nothing to delete */
     flock(fd, LOCK_EX);
     size_t size = 0;
     char *buf = read_all(fd, &size);
@@ -343,9 +342,9 @@ int64_t WritePrivateProfileString(const char *lpAppName, const char *lpKeyName, 
     const char *sec = lpAppName;
     size_t sec_len = strlen(sec);
     trim(&sec, &sec_len);
-    size_t head = 0, body = 0, after = 0, from = 0, to = 0;
-    int found = find_section(buf, size, sec, sec_len, &head, &body, &after);
-    const char *key = lpKeyName ? lpKeyName : "";
+    size_t body = 0, after = 0, from = 0, to = 0;
+    int found = find_section(buf, size, sec, sec_len, &body, &after);
+    const char *key = lpKeyName;
     size_t key_len = strlen(key);
     trim(&key, &key_len);
     /* "sep" starts the new text on a line of its own when the file lacks a last line end. */
@@ -353,9 +352,7 @@ int64_t WritePrivateProfileString(const char *lpAppName, const char *lpKeyName, 
     char *text = NULL;
     Line l;
 
-    if (!lpKeyName) {                       /* delete the section */
-        if (found) { from = head; to = after; }
-    } else if (!found) {                    /* new section at the end */
+    if (!found) {                           /* new section at the end */
         if (lpString && asprintf(&text, "%s[%.*s]\r\n%.*s=%s\r\n", sep, (int)sec_len, sec,
                                  (int)key_len, key, lpString) < 0) text = NULL;
         from = to = size;
