@@ -154,9 +154,14 @@ namespace QuaneMex
                     fs.Seek(pos, SeekOrigin.Begin);
 
                     int read = fs.Read(buffer, 0, (int)toRead);
+                    // Bytes at the block start that continue a character begun before it (at most
+                    // three in UTF-8) are left to the next block, so that character is decoded whole.
+                    int start = 0;
+                    while (pos > 0 && start < 3 && (buffer[start] & 0xC0) == 0x80) start++;
+                    pos += start;
                     // The leftover is the start of a line cut off by the previous block. Appending
                     // it rejoins a line that crosses a block boundary.
-                    string chunk = Encoding.UTF8.GetString(buffer, 0, read) + leftover;
+                    string chunk = Encoding.UTF8.GetString(buffer, start, read - start) + leftover;
 
                     var split = chunk.Split(new[] { '\n' });
                     // split[0] may be incomplete, so it is held back until the block before it is
