@@ -58,11 +58,11 @@ namespace JALNOLIO_LCM_Web
         /// </summary>
         public string? IniReadValue(string Filename, string Section, string Key)
         {
-            // Values longer than 254 characters come back cut short, since the buffer holds 255
-            // including the terminator.
-            StringBuilder temp = new StringBuilder(255);
+            // Values longer than 32766 characters come back cut short, since the buffer holds
+            // 32767 including the terminator.
+            StringBuilder temp = new StringBuilder(32767);
             int i = GetPrivateProfileString(Section, Key, "", temp,
-                                            255, Filename);
+                                            32767, Filename);
             // A missing key or file returns an empty string, never null.
             return temp.ToString();
         }

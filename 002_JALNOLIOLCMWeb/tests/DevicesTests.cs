@@ -50,6 +50,7 @@ namespace JALNOLIO_LCM_Web.Tests
         {
             int id = Insert("new-one");
             Assert.Equal("127.0.0.1", Row(id)["HostName"]);
+            Assert.Equal("Device inserted successfully", s.Call(HttpMethod.Post, "api/Devices", new { CommonName = "no-serial", CommandFile = "c", Auto = true }, s.Admin).Text);
             var r = s.Call(HttpMethod.Post, "api/Devices", new { HostName = "h", CommonName = "by-user", SerialNumber = "s", CommandFile = "c", Auto = true }, s.User);
             Assert.Equal(HttpStatusCode.Forbidden, r.Status);
             Assert.Empty(Server.Rows(db, "select * from LCMDevices where CommonName='by-user'"));

@@ -61,9 +61,21 @@ namespace JALNOLIO_LCM_Web.Tests
             Assert.NotEqual(Server.Ini(before, "Credentials", "MfpRuiPass"), Server.Ini(seldario, "Credentials", "MfpRuiPass"));
             Assert.Equal(Server.Ini(before, "Credentials", "Password"), Server.Ini(seldario, "Credentials", "Password"));
 
+            // A long password (encrypted past 254 characters) reads back whole: sent again, nothing is rewritten.
+            Started(Req("Normal", "N1", auth: Auth(new string('p', 64)), devices: Devs("p2", "p3")));
+            File.Copy(seldario, before, true);
+            Started(Req("Normal", "N1", auth: Auth(new string('p', 64)), devices: Devs("p2", "p3")));
+            Assert.Equal(File.ReadAllText(before), File.ReadAllText(seldario));
+
+            // "p 3" cleans to the stored "p3", whose row and status stay; no host name or serial number is stored empty.
+            Server.Exec(Db("N1"), "update LCMDevices set Status=3");
+            Started(Req("Normal", "N1", devices: new object[] { Devs("p2")[0], new { HostName = (string)null, CommonName = "p 3", SerialNumber = (string)null } }));
+            Assert.Equal((3L, 3L, ""), ((long)Rows("N1")[0]["Status"], (long)Rows("N1")[1]["Status"], (string)Rows("N1")[1]["HostName"]));
+
             // A failing insert rolls back the delete made before it in the same transaction.
             s.SetTask("Ready");
-            Assert.StartsWith("Error. Message:", s.Emc(Req("Normal", "N1", devices: new object[] { Devs("p2")[0], new { HostName = (string)null, CommonName = "p4", SerialNumber = "S4" } })).Text);
+            Server.Exec(Db("N1"), "create trigger refuse before insert on LCMDevices begin select raise(abort, 'refused'); end");
+            Assert.StartsWith("Error. Message:", s.Emc(Req("Normal", "N1", devices: new object[] { Devs("p2")[0], Devs("p4")[0] })).Text);
             Assert.Equal(new[] { "p2", "p3" }, Rows("N1").Select(r => r["CommonName"]));
             Assert.False(File.Exists(s.Marker));
         }

@@ -336,9 +336,9 @@ namespace JALNOLIO_LCM_Web.Controllers
         {
             using (var taskService = new Microsoft.Win32.TaskScheduler.TaskService())
             {
-                // GetTask looks the task up by path, unlike FindTask above, which searches by
-                // name.
-                var task = taskService.GetTask(taskName);
+                // FindTask searches subfolders as well, as GetTaskState above does, so the task
+                // that was found Ready is the one started.
+                var task = taskService.FindTask(taskName, true);
                 if (task != null)
                 {
                     // Hier können Sie den Task starten:
@@ -353,13 +353,13 @@ namespace JALNOLIO_LCM_Web.Controllers
 
         /// <summary>
         /// Strips a user-supplied value down to the characters allowed in device names and file
-        /// names before it is stored. Input must not be null, since the foreach reads it directly.
+        /// names before it is stored. A null input gives an empty string.
         /// </summary>
         static string CleanUp(string input)
         {
             StringBuilder o = new StringBuilder();
             bool prevDash = false;
-            foreach (char c in input)
+            foreach (char c in input ?? "")
             {
                 // Whitelist of ASCII letters, digits and ". - + _"; every other character,
                 // including spaces and non-ASCII letters, is dropped rather than replaced.

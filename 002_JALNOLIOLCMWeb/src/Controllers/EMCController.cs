@@ -279,7 +279,7 @@ namespace JALNOLIO_LCM_Web.Controllers
                                     }
 
                                     // Alle CommonNames aus dem JSON-Request
-                                    var requestedDevices = new HashSet<string>(request.Devices.Select(d => d.CommonName));
+                                    var requestedDevices = new HashSet<string>(request.Devices.Select(d => CleanUp(d.CommonName)));
 
                                     // **************************************************
                                     // 2) Löschen nicht mehr benötigter Geräte
@@ -287,9 +287,8 @@ namespace JALNOLIO_LCM_Web.Controllers
                                     // Alle Einträge, die nicht mehr im JSON-Request vorkommen, aus der DB entfernen
                                     foreach (var dbCommonName in dbDevices)
                                     {
-                                        // Names are compared exactly as stored, while inserts
-                                        // store the CleanUp form. A name that CleanUp alters will
-                                        // not match its earlier row on later requests.
+                                        // Names are compared in the CleanUp form that inserts
+                                        // store, so a name that CleanUp alters keeps its row.
                                         if (!requestedDevices.Contains(dbCommonName))
                                         {
                                             string deleteQuery = "DELETE FROM LCMDevices WHERE CommonName = @CommonName";
@@ -310,7 +309,7 @@ namespace JALNOLIO_LCM_Web.Controllers
                                     foreach (var device in request.Devices)
                                     {
                                         // Prüfen, ob im dbDevices-Set ein passender CommonName vorhanden ist
-                                        if (dbDevices.Contains(device.CommonName))
+                                        if (dbDevices.Contains(CleanUp(device.CommonName)))
                                         {
                                             // Update existing record
                                             string updateQuery = @"
@@ -412,8 +411,10 @@ namespace JALNOLIO_LCM_Web.Controllers
                                 catch (Exception ex)
                                 {
                                     // The rollback undoes all device changes. INI changes made
-                                    // above are not part of the transaction and remain.
-                                    transaction.Rollback();
+                                    // above are not part of the transaction and remain. After the
+                                    // commit (StartTask failed) there is nothing left to roll back.
+                                    if (transaction.Connection != null)
+                                        transaction.Rollback();
                                     // The exception text is returned to the caller and logged.
                                     string erroMessage = "Error. Message: " + ex.Message;
                                     LogJson("OUT", erroMessage);
@@ -613,9 +614,9 @@ namespace JALNOLIO_LCM_Web.Controllers
         {
             using (TaskService ts = new TaskService())
             {
-                // GetTask looks the task up by path. If it is not found, nothing starts, yet the
-                // caller has already committed and still reports success.
-                Microsoft.Win32.TaskScheduler.Task task = ts.GetTask(taskName);
+                // FindTask searches subfolders as well, as GetTaskState does. If it is not found,
+                // nothing starts, yet the caller has already committed and still reports success.
+                Microsoft.Win32.TaskScheduler.Task task = ts.FindTask(taskName, true);
                 if (task != null)
                 {
                     // Start the task
@@ -656,7 +657,7 @@ namespace JALNOLIO_LCM_Web.Controllers
             var cleaned = new StringBuilder();
 
             // Durchlaufen des ursprünglichen Strings
-            foreach (var c in input)
+            foreach (var c in input ?? "")
             {
                 // Überprüfen, ob das Zeichen alphanumerisch, ein Punkt, Minus, Plus oder Unterstrich ist
                 if ((c >= 'a' && c <= 'z') || (c >= 'A' && c <= 'Z') || (c >= '0' && c <= '9') || c == '.' || c=='-' || c=='+' || c=='_')
@@ -667,8 +668,8 @@ namespace JALNOLIO_LCM_Web.Controllers
             }
 
             // Only letters, digits, '.', '-', '+' and '_' survive, and then leading and trailing
-            // hyphens are removed. "--Host Name!-" becomes "HostName". A null input throws in the
-            // foreach.
+            // hyphens are removed. "--Host Name!-" becomes "HostName". A null input gives an empty
+            // string.
             return cleaned.ToString().Trim('-');
         }
 
