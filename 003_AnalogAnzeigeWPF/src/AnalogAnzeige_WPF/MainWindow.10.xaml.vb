@@ -21,9 +21,9 @@ Partial Public Class MainWindow
         ' labels.
         Select Case e.Key
             Case Key.Right
-                max_min_istwert(2) += 1
+                If max_min_istwert(2) < zaehler - 1 Then max_min_istwert(2) += 1
             Case Key.Left
-                max_min_istwert(2) -= 1
+                If max_min_istwert(2) > 0 Then max_min_istwert(2) -= 1
             Case Else
         End Select
 
@@ -42,9 +42,9 @@ Partial Public Class MainWindow
     Private Sub line_min_b_KeyDown(sender As Object, e As KeyEventArgs) Handles line_min_b.KeyDown
         Select Case e.Key
             Case Key.Right
-                max_min_istwert(3) += 1
+                If max_min_istwert(3) < zaehler - 1 Then max_min_istwert(3) += 1
             Case Key.Left
-                max_min_istwert(3) -= 1
+                If max_min_istwert(3) > 0 Then max_min_istwert(3) -= 1
             Case Else
         End Select
 

@@ -541,7 +541,7 @@ Partial Public Class MainWindow
             Next index
             schnittstelleStr = "USB"
             hUSBDevice = Nothing
-            status = SI_Open(0, hUSBDevice)
+            status = SI_Open(Portnummer - 1, hUSBDevice)
             status = SI_SetTimeouts(200, 200)
             status = SI_SetBaudRate(hUSBDevice, 115200)
             schnittstellen_merker = 0

@@ -296,8 +296,8 @@ Partial Public Class MainWindow
             Button1.IsEnabled = True
             Button2.IsEnabled = True
             leuchteG.Visibility = Windows.Visibility.Collapsed
-            leuchteB.Visibility = Windows.Visibility.Visible
-            leuchteR.Visibility = Windows.Visibility.Visible
+            If messwertoperator2 <> 0 Then leuchteB.Visibility = Windows.Visibility.Visible
+            If messwertoperator1 <> 0 Then leuchteR.Visibility = Windows.Visibility.Visible
             HMess.Foreground = Brushes.Red
             Zeiger_dick.Stroke = Brushes.Red
             NULL.BorderBrush = Brushes.Red

@@ -173,12 +173,11 @@ Namespace AnalogAnzeige_WPF
                     HMess.Content = Format(messwert1, format_stellen)
                     ' The offset is raised by the reading at press here and lowered by the reading
                     ' at release, so it changes by old minus new. For example, 5.00 at press and
-                    ' 2.00 at release raise it by 3.00. The formatted string converts back to a
-                    ' number rounded to 2 decimals.
-                    offset = offset + Format(messwert1, "#####0.00")
+                    ' 2.00 at release raise it by 3.00.
+                    offset = offset + messwert1
                 Else
                     HMess.Content = Format(messwertsumme, format_stellen)
-                    offsetSumme = offsetSumme + Format(messwertsumme, "#####0.00")
+                    offsetSumme = offsetSumme + messwertsumme
                 End If
             End If
 
@@ -188,7 +187,7 @@ Namespace AnalogAnzeige_WPF
                 welche_grenze = mauspos.X - Me.Left
                 nullpunkte_zeichnen(nullb_x, nullb_y)
                 MMess.Content = Format(messwert2, format_stellen)
-                offsetB = offsetB + Format(messwert2, "#####0.00")
+                offsetB = offsetB + messwert2
             End If
 
 
@@ -268,12 +267,12 @@ Namespace AnalogAnzeige_WPF
                 If Zeigeroption.IsChecked = False Then
                     messwert1 = (kreisbogen_position(null_x, null_y) - kreisbogen / 2) * messbereich / kreisbogen
                     HMess.Content = Format(messwert1, format_stellen)
-                    offset = offset - Format(messwert1, "#####0.00")
+                    offset = offset - messwert1
                 Else
                     ' With the pointer option set, the zero point applies to the sum.
                     messwertsumme = (kreisbogen_position(null_x, null_y) - kreisbogen / 2) * messbereich / kreisbogen 'Nullpunkt mit Summe bestimmt
                     HMess.Content = Format(messwertsumme, format_stellen)
-                    offsetSumme = offsetSumme - Format(messwertsumme, "#####0.00")
+                    offsetSumme = offsetSumme - messwertsumme
                 End If
 
 
@@ -284,7 +283,7 @@ Namespace AnalogAnzeige_WPF
                 messwert2 = (kreisbogen_position(nullb_x, nullb_y) - kreisbogen / 2) * messbereich / kreisbogen
 
                 MMess.Content = Format(messwert2, format_stellen)
-                offsetB = offsetB - Format(messwert2, "#####0.00")
+                offsetB = offsetB - messwert2
             End If
 
         End Sub
@@ -347,6 +346,8 @@ Namespace AnalogAnzeige_WPF
 
         End Sub
         Private Sub rahmen_rec_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs) Handles rahmen_rec.MouseRightButtonDown
+            ' Nothing recorded yet, so there is nothing to cut.
+            If zaehler = 0 Then Exit Sub
             linreg_clickmerker = 1
             Dim punkt As Point
             Dim hor As Double
@@ -424,9 +425,11 @@ Namespace AnalogAnzeige_WPF
 
                 ' Copies the cut segment to the front of the same arrays with its time rebased to
                 ' start at 0. For rows 1 and B the target index (hor - linreg_start) never exceeds
-                ' hor, so each source value is read before it is overwritten.
+                ' hor, so each source value is read before it is overwritten. The start time is
+                ' kept first, as the copy overwrites its slot once hor reaches 2 * linreg_start.
+                Dim zeit_start As Double = rec_array(0, linreg_start)
                 For hor = linreg_start To linreg_ende
-                    rec_array(0, zaehler_merker) = Format(rec_array(0, hor) - rec_array(0, linreg_start), "##0.000")
+                    rec_array(0, zaehler_merker) = Format(rec_array(0, hor) - zeit_start, "##0.000")
                     rec_array(1, zaehler_merker) = rec_array(1, hor)
 
                     rec_array_B(1, zaehler_merker) = rec_array_B(1, hor)

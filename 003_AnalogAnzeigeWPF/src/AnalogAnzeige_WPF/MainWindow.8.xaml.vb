@@ -79,32 +79,31 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Adds one step to every armed target: channel A or the sum (NULL), channel B (NULLB) and the
     ''' selected limit (Grenzen). Several can be armed at once, so one click can move more than one
-    ''' needle.
+    ''' needle. kanal 1 (zero A) or 2 (zero B) moves only that channel.
     ''' </summary>
-    Private Sub stelle_genauigkeit(wert As Double)
+    Private Sub stelle_genauigkeit(wert As Double, Optional kanal As Integer = 0)
 
 
         ' Ende and Ende_b start at 0 and are reused for both channels; the needle ends get
         ' whatever zeichne_zeiger leaves in them.
         Dim Start, Ende, Start_b, Ende_b As Double
 
-        If NULL.IsChecked = True Then 'falls nullen-taste unten herunter rutscht darf der offset nicht überschrieben werden
+        If NULL.IsChecked = True And kanal <> 2 Then 'falls nullen-taste unten herunter rutscht darf der offset nicht überschrieben werden
             ' With Zeigeroption checked the step goes to the sum and its own offset, not to
             ' channel A.
             If Zeigeroption.IsChecked = False Then
                 messwert1 += wert
 
                 HMess.Content = Format(messwert1, format_stellen)
-                ' offset moves by wert rounded to two decimals through a string round trip in the
-                ' current culture, while messwert1 moves by the exact amount; e.g. wert -3.456
-                ' gives messwert1 -= 3.456 but offset += 3.46.
-                offset -= Format(wert, "#####0.00")
+                ' offset moves by the same exact amount as messwert1, the other way; e.g. wert
+                ' -3.456 gives messwert1 -= 3.456 and offset += 3.456.
+                offset -= wert
                 zeichne_zeiger(Ende, Ende_b, messwert1, 1)
             Else
                 messwertsumme += wert
 
                 HMess.Content = Format(messwertsumme, format_stellen)
-                offsetSumme -= Format(wert, "#####0.00")
+                offsetSumme -= wert
 
                 zeichne_zeiger(Ende, Ende_b, messwertsumme, 1)
 
@@ -117,11 +116,11 @@ Partial Public Class MainWindow
             Zeiger_dick.Y2 = Start_b
 
         End If
-        If NULLB.IsChecked = True Then 'falls nullen-taste unten herunter rutscht darf der offset nicht überschrieben werden
+        If NULLB.IsChecked = True And kanal <> 1 Then 'falls nullen-taste unten herunter rutscht darf der offset nicht überschrieben werden
             messwert2 += wert
 
             MMess.Content = Format(messwert2, format_stellen)
-            offsetB -= Format(wert, "#####0.00")
+            offsetB -= wert
             zeichne_zeiger(Ende, Ende_b, messwert2, 3)
 
             zeiger2.X2 = Ende
@@ -132,7 +131,7 @@ Partial Public Class MainWindow
             Zeiger_dick2.Y2 = Start_b
         End If
 
-        If Grenzen.IsChecked = True Then
+        If Grenzen.IsChecked = True And kanal = 0 Then
 
             ' rot_oder_gelb 1 selects red, 0 yellow; any other value moves no limit. The limit
             ' reading overwrites a channel readout: red in MMess, yellow in HMess.
@@ -170,19 +169,19 @@ Partial Public Class MainWindow
     Private Sub Nullen1_Click(sender As Object, e As RoutedEventArgs) Handles Nullen1.Click
         If Zeigeroption.IsChecked = False Then
             ' Passing the negative reading brings it to 0, e.g. messwert1 = 2.5 sends -2.5 and
-            ' raises offset by 2.5. Nothing changes unless NULL is checked, and the same amount
-            ' also goes to channel B and the selected limit when NULLB or Grenzen are checked.
-            stelle_genauigkeit(-messwert1)
+            ' raises offset by 2.5. Nothing changes unless NULL is checked; channel B and the
+            ' limits are left alone even when NULLB or Grenzen are checked.
+            stelle_genauigkeit(-messwert1, 1)
         Else
-            stelle_genauigkeit(-messwertsumme)
+            stelle_genauigkeit(-messwertsumme, 1)
         End If
 
     End Sub
 
     Private Sub Nullenb_Click(sender As Object, e As RoutedEventArgs) Handles Nullenb.Click
-        ' Same rule for B: it only takes effect with NULLB checked, and it also shifts A by
-        ' -messwert2 when NULL is checked.
-        stelle_genauigkeit(-messwert2)
+        ' Same rule for B: it only takes effect with NULLB checked, and it leaves A and the
+        ' limits alone.
+        stelle_genauigkeit(-messwert2, 2)
     End Sub
 
     Sub pause_rec() Handles tb_pause.Checked

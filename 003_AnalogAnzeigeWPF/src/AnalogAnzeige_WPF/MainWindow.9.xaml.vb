@@ -305,9 +305,9 @@ Partial Public Class MainWindow
         Dim taste As Double = e.Key
         Select Case taste
             Case Key.Right
-                max_min_istwert(0) = max_min_istwert(0) + 1
+                If max_min_istwert(0) < zaehler - 1 Then max_min_istwert(0) = max_min_istwert(0) + 1
             Case Key.Left
-                max_min_istwert(0) = max_min_istwert(0) - 1
+                If max_min_istwert(0) > 0 Then max_min_istwert(0) = max_min_istwert(0) - 1
         End Select
 
         ' unter Umständen geänderte Position auf die Schieberposition setzen
@@ -337,9 +337,9 @@ Partial Public Class MainWindow
         Dim taste As Double = e.Key
         Select Case taste
             Case Key.Right
-                max_min_istwert(1) = max_min_istwert(1) + 1
+                If max_min_istwert(1) < zaehler - 1 Then max_min_istwert(1) = max_min_istwert(1) + 1
             Case Key.Left
-                max_min_istwert(1) = max_min_istwert(1) - 1
+                If max_min_istwert(1) > 0 Then max_min_istwert(1) = max_min_istwert(1) - 1
         End Select
 
         ' unter Umständen geänderte Position auf die Schieberposition setzen
