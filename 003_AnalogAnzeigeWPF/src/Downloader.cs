@@ -18,7 +18,8 @@ public static class Downloader
     {
         try
         {
-            var handler = new HttpClientHandler();
+            // The handler's own cookie handling is off, so the Cookie header set below is sent.
+            var handler = new HttpClientHandler { UseCookies = false };
 
             using (var client = new HttpClient(handler))
             {

@@ -223,7 +223,7 @@ class Device
             "<tr><th>Serial Number</th>" + Hidden("Serial Number:", c.SerialNumber) + "</tr>" +
             "<tr><th>Signature Algorithm</th><td>" + c.SignatureAlgorithm.FriendlyName + "</td></tr>" +
             "<tr><th>Issued To</th><td>" + HttpUtility.HtmlEncode(c.Subject) + "</td></tr>" +
-            "<tr><th>Validity Start Date</th>" + Hidden("Validity Start Date:", c.NotBefore.ToString("yyyy MM / dd")) + "</tr>" +
+            "<tr><th>Validity Start Date</th>" + Hidden("Validity Start Date:", c.NotBefore.ToString("MM / dd yyyy")) + "</tr>" +
             "<tr><th>Validity End Date</th>" + Hidden("Validity End Date:", c.NotAfter.ToString("yyyy MM / dd")) + "</tr>" +
             "<tr><th>Issuer</th><td>" + HttpUtility.HtmlEncode(c.Issuer) + "</td></tr>" +
             "<tr><th>Public Key</th><td>" + (k.PrivateKey is RSA ? "RSA " : "ECDSA ") + k.PrivateKey.KeySize + " bits</td></tr>" +

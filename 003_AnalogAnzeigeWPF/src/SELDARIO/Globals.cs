@@ -294,7 +294,7 @@ namespace SELDARIO
                 if (pos == -1)
                     pos = startPos;
                 else
-                    pos = result - searchStr.Length;
+                    pos = result - 1;
 
                 int previousResult = result;
 

@@ -46,14 +46,15 @@ namespace SELDARIO
             }
 
             // A start page behind HTTP basic authentication gets the System Manager credentials
-            // on every request.
+            // on every request to the device (its scheme, host and port), and on no other.
             if (resp != null && resp.Status == 401)
             {
                 string user = Globals.GetUser("Username");
                 string pass = Globals.GetPassword("Password");
                 await engine.ApplyBasicAuthAsync(user, pass);
                 if (!engine.IsVisible && !string.IsNullOrEmpty(user) && !string.IsNullOrEmpty(pass))
-                    await page.SetExtraHTTPHeadersAsync(new Dictionary<string, string> { { "Authorization", "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(user + ":" + pass)) } });
+                    await page.RouteAsync(url => new Uri(url).GetLeftPart(UriPartial.Authority) == new Uri(baseUrl).GetLeftPart(UriPartial.Authority), route =>
+                        route.ContinueAsync(new RouteContinueOptions { Headers = new Dictionary<string, string>(route.Request.Headers) { ["Authorization"] = "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(user + ":" + pass)) } }));
                 resp = await page.GotoAsync(baseUrl + "/", new PageGotoOptions { Timeout = Globals.GetFirstPageTimeout(), WaitUntil = WaitUntilState.Load });
                 if (resp != null && resp.Status == 401)
                 {

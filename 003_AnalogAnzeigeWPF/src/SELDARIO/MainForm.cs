@@ -92,8 +92,9 @@ private async void MainForm_Load(object sender, EventArgs e)
     // A PKCS12 command carries its password in the last field, so the logged copy replaces
     // everything after the last ';' with asterisks. For example,
     // "01;0;InstallPKCS12Certificate;h;c.pfx;pw" is logged as
-    // "01;0;InstallPKCS12Certificate;h;c.pfx;********". The unmasked command is never logged.
-    if (command.IndexOf(".pfx", StringComparison.OrdinalIgnoreCase) >= 0)
+    // "01;0;InstallPKCS12Certificate;h;c.pfx;********", whatever the file's extension. The
+    // unmasked command is never logged.
+    if (command.IndexOf(".pfx", StringComparison.OrdinalIgnoreCase) >= 0 || command.IndexOf(";InstallPKCS12Certificate;", StringComparison.OrdinalIgnoreCase) >= 0)
     {
         int idx = command.LastIndexOf(";");
         hideCommand = idx >= 0 ? command.Substring(0, idx + 1) + "********" : "********";
@@ -842,6 +843,9 @@ private async void MainForm_Load(object sender, EventArgs e)
 
             if (_engine != null)
             {
+                // The form stays until the engine is disposed and is then closed again, so the
+                // dispose runs to its end (the visible mode's profile directory is deleted last).
+                e.Cancel = true;
                 try
                 {
                     await _engine.DisposeAsync();
@@ -854,6 +858,7 @@ private async void MainForm_Load(object sender, EventArgs e)
                 // and after shutdown.
                 _engine = null;
                 _page = null;
+                Close();
             }
         }
 
@@ -921,6 +926,7 @@ private async void MainForm_Load(object sender, EventArgs e)
             string setCommand = "GetActiveCertificates";
 
             string result = await Logon.DoLogon(_page, host, setCommand, _engine);
+            _page = _engine.Page; // keep page matching creds (DoLogon may flip it)
             
             if (result != "-1" && result != "-2" && result != "-3")
             {

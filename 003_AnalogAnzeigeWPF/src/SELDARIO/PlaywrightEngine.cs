@@ -51,13 +51,17 @@ namespace SELDARIO
                     // initiallyOwned is true, so this instance holds the machine-wide mutex only
                     // when createdNew is true. Only that owner may release it later; every other
                     // instance falls back to hidden mode.
-                    _debugVisibleMutex = new Mutex(true, @"Global\SELDARIO_Playwright_DebugVisible", out createdNew);
+                    var mutex = new Mutex(true, @"Global\SELDARIO_Playwright_DebugVisible", out createdNew);
                     engine._ownsDebugVisibleMutex = createdNew;
                     if (!createdNew)
                     {
                         // Another instance already shows a visible browser; run this one hidden.
+                        // Its own handle is closed, so the shared field keeps the owner's.
+                        mutex.Dispose();
                         effectiveVisible = false;
                     }
+                    else
+                        _debugVisibleMutex = mutex;
                 }
                 catch
                 {
@@ -313,16 +317,17 @@ namespace SELDARIO
             {
                 Logger.Log("Playwright initialization failed:");
                 Logger.Log(pex.ToString());
-                // Release before rethrowing so a failed start does not keep other instances out of
+                // Dispose before rethrowing: it closes what was started (driver, browser, context)
+                // and releases the mutex, so a failed start does not keep other instances out of
                 // visible mode.
-                engine.ReleaseDebugVisibleMutex();
+                await engine.DisposeAsync();
                 throw;
             }
             catch (Exception ex)
             {
                 Logger.Log("Unexpected error during Playwright start:");
                 Logger.Log(ex.ToString());
-                engine.ReleaseDebugVisibleMutex();
+                await engine.DisposeAsync();
                 throw;
             }
         }
@@ -486,8 +491,8 @@ namespace SELDARIO
 
         /// <summary>
         /// The steps run in order: context, then browser (hidden mode only), then the Playwright
-        /// driver, then the mutex. Each step swallows its own failure so the later steps still run
-        /// and the mutex is always released.
+        /// driver, then the visible mode's profile directory, then the mutex. Each step swallows
+        /// its own failure so the later steps still run and the mutex is always released.
         /// </summary>
         public async ValueTask DisposeAsync()
         {
@@ -508,6 +513,12 @@ namespace SELDARIO
             try
             {
                 PW?.Dispose();
+            }
+            catch { }
+
+            try
+            {
+                if (DebugUserDataDir != null) Directory.Delete(DebugUserDataDir, true);
             }
             catch { }
 
@@ -540,7 +551,9 @@ namespace SELDARIO
 
         /// <summary>
         /// Does nothing if either value is empty, and does nothing in hidden mode. For example, "a"
-        /// and "b" give "a:b", which encodes to "YTpi".
+        /// and "b" give "a:b", which encodes to "YTpi". The credentials go only to the origin
+        /// (scheme, host and port) of the page shown when this is called, the device that asked
+        /// for them.
         /// </summary>
         public async Task ApplyBasicAuthAsync(string username, string password)
         {
@@ -548,15 +561,17 @@ namespace SELDARIO
             string encoded = Convert.ToBase64String(Encoding.UTF8.GetBytes(username + ":" + password));
             if (IsVisible)
             {
+                string origin = new Uri(Page.Url).GetLeftPart(UriPartial.Authority);
                 // Removing the earlier route first means repeated calls replace the handler
                 // instead of stacking several.
                 try { await Page.UnrouteAsync("**/*"); } catch { }
                 await Page.RouteAsync("**/*", async route =>
                 {
                     // Request headers are copied and only Authorization is overwritten, for every
-                    // request the pattern matches.
+                    // request to that origin.
                     var headers = new Dictionary<string, string>(route.Request.Headers);
-                    headers["Authorization"] = "Basic " + encoded;
+                    if (new Uri(route.Request.Url).GetLeftPart(UriPartial.Authority) == origin)
+                        headers["Authorization"] = "Basic " + encoded;
                     await route.ContinueAsync(new RouteContinueOptions { Headers = headers });
                 });
             }

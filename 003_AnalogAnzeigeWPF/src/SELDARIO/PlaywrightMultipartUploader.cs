@@ -203,8 +203,9 @@ namespace SELDARIO
 			// With the dashes flag and boundary "abc", each part starts with "--abc" and the body
 			// closes with "--abc--".
 			string delimiter = (spec.PrependTwoDashesToBoundaryDelimiter ? "--" : "") + spec.BoundaryValue;
-			// ASCII turns any non-ASCII character in names, values or file names into '?'.
-			Encoding enc = Encoding.ASCII;
+			// UTF-8, as a browser sends a form, keeps non-ASCII characters in names, values and
+			// file names.
+			Encoding enc = Encoding.UTF8;
 
 			using var ms = new MemoryStream();
 
@@ -231,7 +232,7 @@ namespace SELDARIO
 			Write($"Content-Disposition: form-data; name=\"{fp.FormFieldName}\"; filename=\"{fileName}\"\r\n");
 			Write($"Content-Type: {fp.ContentType}\r\n\r\n");
 
-			// File bytes bypass the ASCII encoding, so binary content stays intact.
+			// File bytes bypass the text encoding, so binary content stays intact.
 			byte[] fileBytes = File.ReadAllBytes(fp.FilePath);
 			ms.Write(fileBytes, 0, fileBytes.Length);
 			Write("\r\n");

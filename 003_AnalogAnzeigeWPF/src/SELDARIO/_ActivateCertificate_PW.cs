@@ -723,7 +723,7 @@ namespace SELDARIO
                     string data = "Action=SET_IEEE&IEEE802XUse=$ENABLE$&TLSUse=1&TTLSUse=0&TTLSPro=0&PEAPUse=0&TTLSUseId=0&dispIEEEUse=on&XLoginName=$LOGIN$&dispTLSUse=on&ttlsProtocol=0";
                     string enableString = enable ? "1" : "0";
                     data = data.Replace("$ENABLE$", enableString);
-                    data = data.Replace("$LOGIN$", certLogin);
+                    data = data.Replace("$LOGIN$", Uri.EscapeDataString(certLogin));
                     await FH.NavigateAndWaitAsync(page, Globals.HTTPCall + "/ieee802xedit.cgi?" + data);
                     await FH.WaitForPageReadyAsync(page);
                     await FH.NavigateAndWaitAsync(page, Globals.HTTPCall + "/ieee802xedit.cgi");

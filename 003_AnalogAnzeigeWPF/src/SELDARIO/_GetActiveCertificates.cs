@@ -76,9 +76,11 @@ namespace SELDARIO
                 while (Pos >= 0)
                 {
                     int Pos2 = html.IndexOf("viewProp(", Pos + 1, StringComparison.OrdinalIgnoreCase);
-                    if (Pos2 > Pos)
+                    // The last entry has no later marker and runs to the end of the page.
+                    int End = Pos2 > Pos ? Pos2 : html.Length;
+                    if (End > Pos)
                     {
-                        var CertString = html.Substring(Pos, Pos2 - Pos);
+                        var CertString = html.Substring(Pos, End - Pos);
                         CertString = CertString.Replace("<br>", "");
                         CertString = CertString.Replace("<BR>", "");
                         i = 0;
@@ -120,7 +122,7 @@ namespace SELDARIO
                     // Returns to the list page so the next entry's form can be submitted.
                     await GoBackIfPossibleAsync(page);
                     if (Pos2 >= 0)
-                        Pos = html.IndexOf("viewProp(", Pos2 + 1, StringComparison.OrdinalIgnoreCase);
+                        Pos = Pos2;
                     else
                         Pos = -1;
                 }
@@ -135,6 +137,7 @@ namespace SELDARIO
                 int pos = html.IndexOf("javascript:CertificateClick(\\", StringComparison.OrdinalIgnoreCase); // finds all certificate links!
                 while (pos >= 0)
                 {
+                    int linkPos = pos;
                     int pos2 = html.IndexOf(">", pos, StringComparison.OrdinalIgnoreCase);
                     if (pos2 > pos)
                     {
@@ -198,8 +201,9 @@ namespace SELDARIO
                             pos = html.IndexOf("javascript:CertificateClick", (pos + 1), StringComparison.OrdinalIgnoreCase);
                         }
                     }
-                    pos = html.IndexOf("javascript:CertificateClick", (pos + 1), StringComparison.OrdinalIgnoreCase);
-                    pos = html.IndexOf("javascript:CertificateClick(\\", (pos + 1), StringComparison.OrdinalIgnoreCase); // finds all certificate links!
+                    // The next link is searched for after this one's start, wherever pos was left.
+                    pos = html.IndexOf("javascript:CertificateClick", (linkPos + 1), StringComparison.OrdinalIgnoreCase);
+                    if (pos >= 0) pos = html.IndexOf("javascript:CertificateClick(\\", pos, StringComparison.OrdinalIgnoreCase); // finds all certificate links!
                     // Yields between links so a long list does not hold the calling context for
                     // the whole scan.
                     await Task.Yield();
@@ -478,20 +482,20 @@ namespace SELDARIO
             string raw = LBPDate.Trim();
 
             // Common formats from Canon devices:
-            //   "09 / 16 2023"  -> day, month, year  (European/display order)
+            //   "09 / 16 2023"  -> month, day, year
             //   "08 / 14 2026"
             //   "2026  08 / 14" -> year FIRST (see iR LCM user profile display)
             //   "2023  08 / 14"
 
             int day, month, year;
 
-            // Try day / month / year
+            // Try month / day year
             var m1 = System.Text.RegularExpressions.Regex.Match(raw, @"^(\d{1,2})\s*/\s*(\d{1,2})\s+(\d{4})$");
             if (m1.Success)
             {
-                // In this pattern the first group is always taken as the day.
-                day = int.Parse(m1.Groups[1].Value);
-                month = int.Parse(m1.Groups[2].Value);
+                // In this pattern the first group is the month, as in "09 / 16 2023".
+                month = int.Parse(m1.Groups[1].Value);
+                day = int.Parse(m1.Groups[2].Value);
                 year = int.Parse(m1.Groups[3].Value);
             }
             else

@@ -296,7 +296,7 @@ namespace SELDARIO
                     }
                 }
                 htm = await GetInnerHTMLAsync(page, 2000, true);
-                pos = htm.IndexOf("draw_radio(\"");
+                pos = htm.IndexOf("draw_radio(\"", StringComparison.OrdinalIgnoreCase);
             }
             return true; 
         }
@@ -375,13 +375,13 @@ namespace SELDARIO
         /// </summary>
         public static async Task<bool> RegisterCertLBP(IPage page, string certFile, string certName, string certPass)
         {
-            await NavigateAndWaitAsync(page, Globals.HTTPCall + "/keymanage.cgi?Action=SET_KEYPASSWD" + "&FileName=" + certFile + "&KeyName=" + certName + "&KeyPasswd=" + certPass); 
+            await NavigateAndWaitAsync(page, Globals.HTTPCall + "/keymanage.cgi?Action=SET_KEYPASSWD" + "&FileName=" + Uri.EscapeDataString(certFile) + "&KeyName=" + Uri.EscapeDataString(certName) + "&KeyPasswd=" + Uri.EscapeDataString(certPass)); 
             await WaitUntilUrlNotContainsAsync(page, "ACTION");
             await WaitForPageReadyAsync(page);
             // The result page is captured here, before the delete navigation replaces it. Success
             // means this page lists certName.
             string htm = await GetInnerHTMLAsync(page);
-            await NavigateAndWaitAsync(page, Globals.HTTPCall + "/keymanage.cgi?Action=GO_KEY_INSTKEYDEL" + "&FileName=" + certFile);
+            await NavigateAndWaitAsync(page, Globals.HTTPCall + "/keymanage.cgi?Action=GO_KEY_INSTKEYDEL" + "&FileName=" + Uri.EscapeDataString(certFile));
             await WaitUntilUrlNotContainsAsync(page, "DEL");
             await WaitForPageReadyAsync(page);
             return htm.Contains(certName);
@@ -476,7 +476,7 @@ namespace SELDARIO
                 }
                 else
                     htm = "";
-                pos = htm.IndexOf("disp_instkeyinfo");
+                pos = htm.IndexOf("disp_instkeyinfo", StringComparison.OrdinalIgnoreCase);
             }
             return true;
         }

@@ -102,10 +102,12 @@ namespace SELDARIO
                 string html = await FH.GetInnerHTMLAsync(page, 2000);
 
                 int pos2 = html.IndexOf("'128'", StringComparison.OrdinalIgnoreCase);
+                string lastId = null;
 
-                // The page is re-read after every pass, so the loop ends only when the list no
-                // longer contains the '128' marker. A marker at index 0 is not matched, because
-                // the test is pos2 > 0.
+                // The page is re-read after every pass, so the loop ends when the list no longer
+                // contains the '128' marker, when no key link precedes it, or when the key just
+                // deleted is listed again (its delete did not take). A marker at index 0 is not
+                // matched, because the test is pos2 > 0.
                 while (pos2 > 0)
 
                 {
@@ -126,6 +128,8 @@ namespace SELDARIO
                         string id = idParts.Length > 1 ? idParts[1].Replace("'", "") : "";
 
                         id = id.Replace("\\", "");
+                        if (id == lastId) break;
+                        lastId = id;
 
                         // Each request carries the Token field of the page that is loaded at that
                         // moment, so it is read again after every navigation.
@@ -150,6 +154,7 @@ namespace SELDARIO
                         await FH.StabilizePageAsync(page, timeoutMs: 10000, ignoreNavErrors: true);
 
                     }
+                    else break;
 
                     html = await FH.GetInnerHTMLAsync(page, 2000);
                     pos2 = html.IndexOf("'128'", StringComparison.OrdinalIgnoreCase);
@@ -363,9 +368,8 @@ namespace SELDARIO
                         pos = html.IndexOf("(", pos);
                         if (pos > 0)
                         {
-                            // Only the single character after "(" is taken as the id, so
-                            // "viewPropCsr(3" gives "3".
-                            string id = html.Substring(pos + 1, 1);
+                            // The id runs from "(" to ")", so "viewPropCsr(12)" gives "12".
+                            string id = Globals.GetStringBetween(html, "(", ")", pos + 1);
                             var formName = await FH.GetFormNameByIndexAsync(page, 4);
                             await FH.FillAndSubmitFormWithOptionsAndWaitAsync(page, formName,
                                 new System.Collections.Generic.Dictionary<string, string> { { "i0008", id } },

@@ -33,6 +33,8 @@ namespace SELDARIO.Tests
             {
                 string result = Seldario.Job("GetActiveCertificates");
                 Assert.StartsWith("Success,TLS:Default Key#", result);
+                // The stand-in shows the start date month first ("MM / dd yyyy"), a day before now.
+                Assert.Contains("#" + DateTime.Now.AddDays(-1).ToString("yyyy-MM-dd") + "#", result);
                 Assert.EndsWith("#CN=Canon LBP712Cdn|802.1X:-####|LBP712Cdn|WDF12345|1", result);
             }
         }
@@ -76,8 +78,11 @@ namespace SELDARIO.Tests
             using (new Device())
             {
                 Seldario.Openssl("req -x509 -newkey rsa:2048 -nodes -keyout wlan.key -out wlan.crt -subj /CN=wlan.local -days 30");
-                Seldario.Openssl("pkcs12 -export -in wlan.crt -inkey wlan.key -out wlan.p12 -passout pass:Secret1");
-                Assert.Equal("Successfully installed PKCS12 certificate.", Seldario.Job("InstallPKCS12Certificate", "wlan.p12;Secret1"));
+                // The password's '&' and '+' must reach the device as they are, and the log masks it
+                // for a .p12 file as for a .pfx.
+                Seldario.Openssl("pkcs12 -export -in wlan.crt -inkey wlan.key -out wlan.p12 -passout pass:Secr&t+1");
+                Assert.Equal("Successfully installed PKCS12 certificate.", Seldario.Job("InstallPKCS12Certificate", "wlan.p12;Secr&t+1"));
+                Assert.DoesNotContain("Secr&t+1", Seldario.Log("01"));
             }
         }
 

@@ -14,6 +14,34 @@ namespace SELDARIO.Tests
         public void LogonButtonLogsInAndReadsTheActiveCertificates()
         {
             using (new Device())
+            {
+                LogOnByHand();
+                string log = Seldario.Log("");
+                Assert.Contains("Login successful.", log);
+                Assert.Contains("DeviceType: LBP712Cdn", log);
+                Assert.StartsWith("Success,TLS:Default Key#", Seldario.Result("127.0.0.1", "GetActiveCertificates"));
+            }
+        }
+
+        [Fact]
+        public void LogonButtonSendsBasicAuthenticationOnlyToTheDevice()
+        {
+            using (var device = new BasicAuthDevice())
+            {
+                LogOnByHand();
+                device.AssertOnlyTheDeviceGotTheCredentials();
+            }
+        }
+
+        /// <summary>
+        /// Starts SELDARIO with no argument, types 127.0.0.1 and port 8000 into its window, clicks
+        /// "Logon + GAC" until the result is written, then ends it.
+        /// </summary>
+        static void LogOnByHand()
+        {
+            // The browser of an earlier start must be gone, or its window is taken for this one's.
+            for (int i = 0; i < 30 && Xdotool("search --class chromium") != ""; i++)
+                Thread.Sleep(1000);
             using (var p = Seldario.Start(null))
             {
                 try
@@ -38,11 +66,6 @@ namespace SELDARIO.Tests
                     // "logging in ..." and "reading certificate list ..." come first.
                     for (int i = 0; i < 60 && (Seldario.Result("127.0.0.1", "GetActiveCertificates") ?? "...").EndsWith("..."); i++)
                         Thread.Sleep(1000);
-
-                    string log = Seldario.Log("");
-                    Assert.Contains("Login successful.", log);
-                    Assert.Contains("DeviceType: LBP712Cdn", log);
-                    Assert.StartsWith("Success,TLS:Default Key#", Seldario.Result("127.0.0.1", "GetActiveCertificates"));
                 }
                 finally
                 {

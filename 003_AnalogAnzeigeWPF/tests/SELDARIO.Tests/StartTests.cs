@@ -3,7 +3,8 @@ using Xunit;
 namespace SELDARIO.Tests
 {
     /// <summary>
-    /// The two jobs that need no device: the offline host and the missing arguments.
+    /// The jobs that need no device stand-in: the offline host, a start page behind basic
+    /// authentication and the missing arguments.
     /// </summary>
     public class StartTests
     {
@@ -19,6 +20,17 @@ namespace SELDARIO.Tests
             string log = Seldario.Log("01");
             Assert.Contains("No connect at Port 8000.", log);
             Assert.Contains("No connect at Port 8443.", log);
+        }
+
+        [Fact]
+        public void BasicAuthenticationGoesOnlyToTheDevice()
+        {
+            using (var device = new BasicAuthDevice())
+            {
+                Assert.Equal(0, Seldario.Run("01;0;Debug;127.0.0.1"));
+
+                device.AssertOnlyTheDeviceGotTheCredentials();
+            }
         }
 
         [Fact]
