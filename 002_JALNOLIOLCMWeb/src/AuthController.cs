@@ -48,9 +48,9 @@ public class AuthController : ControllerBase
             { myUserUser, (myUserPassword, "user") }
         };
 
-        // A request without Username is refused, and a credential missing from the settings
+        // TryGetValue throws when Username is null, and a credential missing from the settings
         // file reads back as empty, so an empty username and password can match.
-        if (model.Username != null && users.TryGetValue(model.Username, out var user) && model.Password == user.Password)
+        if (users.TryGetValue(model.Username, out var user) && model.Password == user.Password)
         {
             // Generate JWT token
             var token = GenerateJwtToken(model.Username, user.Role);
