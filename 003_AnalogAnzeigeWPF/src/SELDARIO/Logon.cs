@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Text;
 using System.Threading.Tasks;
 using Microsoft.Playwright;
 
@@ -52,9 +51,6 @@ namespace SELDARIO
                 string user = Globals.GetUser("Username");
                 string pass = Globals.GetPassword("Password");
                 await engine.ApplyBasicAuthAsync(user, pass);
-                if (!engine.IsVisible && !string.IsNullOrEmpty(user) && !string.IsNullOrEmpty(pass))
-                    await page.RouteAsync(url => new Uri(url).GetLeftPart(UriPartial.Authority) == new Uri(baseUrl).GetLeftPart(UriPartial.Authority), route =>
-                        route.ContinueAsync(new RouteContinueOptions { Headers = new Dictionary<string, string>(route.Request.Headers) { ["Authorization"] = "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(user + ":" + pass)) } }));
                 resp = await page.GotoAsync(baseUrl + "/", new PageGotoOptions { Timeout = Globals.GetFirstPageTimeout(), WaitUntil = WaitUntilState.Load });
                 if (resp != null && resp.Status == 401)
                 {

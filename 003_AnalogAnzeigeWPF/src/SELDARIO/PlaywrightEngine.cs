@@ -550,31 +550,27 @@ namespace SELDARIO
         }
 
         /// <summary>
-        /// Does nothing if either value is empty, and does nothing in hidden mode. For example, "a"
-        /// and "b" give "a:b", which encodes to "YTpi". The credentials go only to the origin
-        /// (scheme, host and port) of the page shown when this is called, the device that asked
-        /// for them.
+        /// Does nothing if either value is empty. For example, "a" and "b" give "a:b", which
+        /// encodes to "YTpi". The credentials go only to the origin (scheme, host and port) of the
+        /// page shown when this is called, the device that asked for them.
         /// </summary>
         public async Task ApplyBasicAuthAsync(string username, string password)
         {
             if (string.IsNullOrEmpty(username) || string.IsNullOrEmpty(password)) return;
             string encoded = Convert.ToBase64String(Encoding.UTF8.GetBytes(username + ":" + password));
-            if (IsVisible)
+            string origin = new Uri(Page.Url).GetLeftPart(UriPartial.Authority);
+            // Removing the earlier route first means repeated calls replace the handler
+            // instead of stacking several.
+            try { await Page.UnrouteAsync("**/*"); } catch { }
+            await Page.RouteAsync("**/*", async route =>
             {
-                string origin = new Uri(Page.Url).GetLeftPart(UriPartial.Authority);
-                // Removing the earlier route first means repeated calls replace the handler
-                // instead of stacking several.
-                try { await Page.UnrouteAsync("**/*"); } catch { }
-                await Page.RouteAsync("**/*", async route =>
-                {
-                    // Request headers are copied and only Authorization is overwritten, for every
-                    // request to that origin.
-                    var headers = new Dictionary<string, string>(route.Request.Headers);
-                    if (new Uri(route.Request.Url).GetLeftPart(UriPartial.Authority) == origin)
-                        headers["Authorization"] = "Basic " + encoded;
-                    await route.ContinueAsync(new RouteContinueOptions { Headers = headers });
-                });
-            }
+                // Request headers are copied and only Authorization is overwritten, for every
+                // request to that origin.
+                var headers = new Dictionary<string, string>(route.Request.Headers);
+                if (new Uri(route.Request.Url).GetLeftPart(UriPartial.Authority) == origin)
+                    headers["Authorization"] = "Basic " + encoded;
+                await route.ContinueAsync(new RouteContinueOptions { Headers = headers });
+            });
         }
     }
 }
