@@ -196,10 +196,6 @@ namespace SELDARIO
                                 }
                             }
                         }
-                        else
-                        {
-                            pos = html.IndexOf("javascript:CertificateClick", (pos + 1), StringComparison.OrdinalIgnoreCase);
-                        }
                     }
                     // The next link is searched for after this one's start, wherever pos was left.
                     pos = html.IndexOf("javascript:CertificateClick", (linkPos + 1), StringComparison.OrdinalIgnoreCase);
