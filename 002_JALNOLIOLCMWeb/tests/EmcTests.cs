@@ -62,15 +62,17 @@ namespace JALNOLIO_LCM_Web.Tests
             Assert.Equal(Server.Ini(before, "Credentials", "Password"), Server.Ini(seldario, "Credentials", "Password"));
 
             // A long password (encrypted past 254 characters) reads back whole: sent again, nothing is rewritten.
-            Started(Req("Normal", "N1", auth: Auth(new string('p', 64)), devices: Devs("p2", "p3")));
+            var longPassword = Req("Normal", "N1", auth: Auth(new string('p', 64)), devices: Devs("p2", "p3"));
+            Started(longPassword);
             File.Copy(seldario, before, true);
-            Started(Req("Normal", "N1", auth: Auth(new string('p', 64)), devices: Devs("p2", "p3")));
+            Started(longPassword);
             Assert.Equal(File.ReadAllText(before), File.ReadAllText(seldario));
 
             // "p 3" cleans to the stored "p3", whose row and status stay; no host name or serial number is stored empty.
             Server.Exec(Db("N1"), "update LCMDevices set Status=3");
             Started(Req("Normal", "N1", devices: new object[] { Devs("p2")[0], new { HostName = (string)null, CommonName = "p 3", SerialNumber = (string)null } }));
-            Assert.Equal((3L, 3L, ""), ((long)Rows("N1")[0]["Status"], (long)Rows("N1")[1]["Status"], (string)Rows("N1")[1]["HostName"]));
+            rows = Rows("N1");
+            Assert.Equal((3L, 3L, ""), ((long)rows[0]["Status"], (long)rows[1]["Status"], (string)rows[1]["HostName"]));
 
             // A failing insert rolls back the delete made before it in the same transaction.
             s.SetTask("Ready");
