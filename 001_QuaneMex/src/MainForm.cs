@@ -71,8 +71,7 @@ namespace QuaneMex
             // Onboarding-Log
             LoadLog(LogPath_Onboarding, txtOnboarding);
             // SELDARIO-Log abhängig vom gewählten RadioButton
-            string ws2Path = GetWS2Path();
-            LoadLog(ws2Path, txtSELDARIO);
+            LoadLog(GetWS2Path(), txtSELDARIO);
         }
 
         private string GetWS2Path()
