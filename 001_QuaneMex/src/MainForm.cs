@@ -26,7 +26,7 @@ namespace QuaneMex
         /// <summary>
         /// This is only a prefix. A two-digit station number and ".txt" are appended to it.
         /// </summary>
-        private string LogPath_WS2Base => Path.Combine(logBasePath, $"DebugLog");
+        private string LogPath_WS2Base => Path.Combine(logBasePath, "DebugLog");
 
         private bool isRunning = true;
         private string WeekDayName = DateTime.Now.ToString("dddd");
