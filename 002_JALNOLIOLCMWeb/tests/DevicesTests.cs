@@ -4,7 +4,7 @@ using Xunit;
 
 namespace JALNOLIO_LCM_Web.Tests
 {
-    /// <summary>Login, the device list and the command files (issue 4), against the running service.</summary>
+    /// <summary>Login, the device list and the command files, against the running service.</summary>
     [Collection("server")]
     public class DevicesTests
     {

@@ -3,7 +3,7 @@ using Xunit;
 
 namespace JALNOLIO_LCM_Web.Tests
 {
-    /// <summary>The EMC API (issue 5): task databases, SELDARIO.ini credentials, device rows, task start, logging.</summary>
+    /// <summary>The EMC API: task databases, SELDARIO.ini credentials, device rows, task start, logging.</summary>
     [Collection("server")]
     public class EmcTests
     {

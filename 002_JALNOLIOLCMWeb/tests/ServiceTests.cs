@@ -2,7 +2,7 @@ using Xunit;
 
 namespace JALNOLIO_LCM_Web.Tests
 {
-    /// <summary>The scheduled-task state and StartService (issue 5), through the Task Scheduler stand-in.</summary>
+    /// <summary>The scheduled-task state and StartService, through the Task Scheduler stand-in.</summary>
     [Collection("server")]
     public class ServiceTests
     {
