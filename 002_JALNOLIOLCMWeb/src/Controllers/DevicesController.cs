@@ -136,8 +136,8 @@ namespace JALNOLIO_LCM_Web.Controllers
                 {
                     // All three error counters go to zero together and Status is set to 5, with a
                     // fixed CommandStatus text so the list shows the reset.
-                    string queryResetLeaseTime = "UPDATE LCMDevices SET ErrorCounter=0,LMErrorCounter=0,FinalErrorCounter=0,CommandStatus='Error. Reset.',Status=5 WHERE DeviceID=@DeviceID";
-                    using (SQLiteCommand myCommand = new SQLiteCommand(queryResetLeaseTime, myCon))
+                    string queryResetCommand = "UPDATE LCMDevices SET ErrorCounter=0,LMErrorCounter=0,FinalErrorCounter=0,CommandStatus='Error. Reset.',Status=5 WHERE DeviceID=@DeviceID";
+                    using (SQLiteCommand myCommand = new SQLiteCommand(queryResetCommand, myCon))
                     {
                         myCommand.Parameters.AddWithValue("@DeviceID", dev.DeviceID);
                         myReader = myCommand.ExecuteReader();
@@ -199,11 +199,11 @@ namespace JALNOLIO_LCM_Web.Controllers
                                 }
                                 else
                                 {
-                                    IniFile varWinSCPIniFile = new IniFile(Path.Combine(MOSCALCMFolder, "JALNOLIO_LCM_Service.ini"));
+                                    IniFile serviceIniFile = new IniFile(Path.Combine(MOSCALCMFolder, "JALNOLIO_LCM_Service.ini"));
                                     // The ini value must be written before the task starts,
                                     // because the started job reads NextRunOnlyFor to limit its
                                     // run to this one common name.
-                                    varWinSCPIniFile.IniWriteValue("Settings", "NextRunOnlyFor", common_name);
+                                    serviceIniFile.IniWriteValue("Settings", "NextRunOnlyFor", common_name);
                                     StartTask(serviceNameToCheck);
                                     result = "Service for this device started successfully.";
                                 }
