@@ -357,22 +357,20 @@ namespace JALNOLIO_LCM_Web.Controllers
         /// </summary>
         static string CleanUp(string input)
         {
-            StringBuilder o = new StringBuilder();
-            bool prevDash = false;
+            StringBuilder cleaned = new StringBuilder();
             foreach (char c in input ?? "")
             {
                 // Whitelist of ASCII letters, digits and ". - + _"; every other character,
                 // including spaces and non-ASCII letters, is dropped rather than replaced.
                 if ((c >= 'a' && c <= 'z') || (c >= 'A' && c <= 'Z') || (c >= '0' && c <= '9') || c == '.' || c == '-' || c == '+' || c == '_')
                 {
-                    o.Append(c);
-                    prevDash = (c == '-');
+                    cleaned.Append(c);
                 }
             }
             // Trimming dashes only at the ends keeps inner dashes, so " my host!-name-" becomes
             // "myhost-name" and "--a--" becomes "a"; input made only of dropped characters gives
             // an empty string.
-            return o.ToString().Trim('-');
+            return cleaned.ToString().Trim('-');
         }
 
 
