@@ -505,7 +505,7 @@ namespace JALNOLIO_LCM_Web.Controllers
                 // Serializing the DataTable gives one JSON object per row, keyed by the column
                 // aliases above.
                 JArray jsonArray = JArray.Parse(JsonConvert.SerializeObject(dataTable));
-                JObject jsonId = new JObject
+                JObject statusReply = new JObject
                 {
 
                     ["Task"] = new JObject
@@ -518,9 +518,9 @@ namespace JALNOLIO_LCM_Web.Controllers
                 };
 
                 // Jetzt: Log als schön formatierten JSON-String und dann zurückgeben!
-                string finalLog = jsonId.ToString(Newtonsoft.Json.Formatting.Indented);
+                string finalLog = statusReply.ToString(Newtonsoft.Json.Formatting.Indented);
                 LogJson("OUT", finalLog);
-                return new JsonResult(jsonId);
+                return new JsonResult(statusReply);
             }
 
             // Delete Task
@@ -532,9 +532,9 @@ namespace JALNOLIO_LCM_Web.Controllers
                     try
                     {
                         System.IO.File.Delete(MOSCALCMDB);
-                        string erroMessage = "OK. Task DB deleted.";
-                        LogJson("OUT", erroMessage);
-                        return new JsonResult(erroMessage);
+                        string okMessage = "OK. Task DB deleted.";
+                        LogJson("OUT", okMessage);
+                        return new JsonResult(okMessage);
                     }
                     catch (Exception ex)
                     {
@@ -545,9 +545,9 @@ namespace JALNOLIO_LCM_Web.Controllers
                 }
                 else
                 {
-                    string erroMessage = "OK. Task DB deleted.";
-                    LogJson("OUT", erroMessage);
-                    return new JsonResult(erroMessage);
+                    string okMessage = "OK. Task DB deleted.";
+                    LogJson("OUT", okMessage);
+                    return new JsonResult(okMessage);
                 }
             }
             else
