@@ -74,7 +74,7 @@ public class AuthController : ControllerBase
         {
             new Claim(JwtRegisteredClaimNames.Sub,username),
             new Claim(JwtRegisteredClaimNames.Jti, Guid.NewGuid().ToString()),
-            new Claim("http://schemas.microsoft.com/ws/2008/06/identity/claims/role", role)
+            new Claim(ClaimTypes.Role, role)
         };
         // TokenExpiration is in minutes; a missing or non-positive value falls back to 60, and a
         // non-numeric one makes int.Parse throw.
