@@ -61,7 +61,7 @@ namespace JALNOLIO_LCM_Web
             // Values longer than 32766 characters come back cut short, since the buffer holds
             // 32767 including the terminator.
             StringBuilder temp = new StringBuilder(32767);
-            int i = GetPrivateProfileString(Section, Key, "", temp,
+            GetPrivateProfileString(Section, Key, "", temp,
                                             32767, Filename);
             // A missing key or file returns an empty string, never null.
             return temp.ToString();
