@@ -35,15 +35,6 @@ namespace Microsoft.Win32.TaskScheduler
             return null;
         }
 
-        /// <summary>Gets a task by its path below the task folder ("\" or "/" separated).</summary>
-        public Task GetTask(string taskPath)
-        {
-            if (string.IsNullOrEmpty(Folder))
-                return null;
-            string file = Path.Combine(Folder, taskPath.Replace('\\', '/').TrimStart('/'));
-            return File.Exists(file) ? new Task(file) : null;
-        }
-
         public void Dispose() { }
     }
 
