@@ -21,10 +21,10 @@ Partial Public Class MainWindow
 
 
     ''' <summary>
-    ''' This handles Unchecked despite its name. It ends a recording, re-enables the controls that
-    ''' were locked during it, and redraws the stored data.
+    ''' Ends a recording, re-enables the controls that were locked during it, and redraws the
+    ''' stored data.
     ''' </summary>
-    Private Sub Start_rec_Checked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Start_rec.Unchecked
+    Private Sub Start_rec_Unchecked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Start_rec.Unchecked
         'Zählervariable für Rec
         merker_aufnahme = 0
 
@@ -63,7 +63,7 @@ Partial Public Class MainWindow
     ''' Starting a recording reallocates all buffers, so every earlier recording is discarded. New
     ''' Double(1, 220000) holds 2 x 220001 values.
     ''' </summary>
-    Private Sub Start_rec_Checked1(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Start_rec.Checked
+    Private Sub Start_rec_Checked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Start_rec.Checked
 
         'neuinitialisieren
         rec_array = Nothing
