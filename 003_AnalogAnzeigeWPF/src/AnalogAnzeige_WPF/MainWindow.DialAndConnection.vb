@@ -423,7 +423,7 @@ Partial Public Class MainWindow
     Private Sub MainWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
         If lb_modul.Content = "AK1" Then
             Zeigeroption.IsChecked = False
-            Button3_Click()
+            Zeigeroption_Click()
             mo2 = 3
             mo2_wechsel()
         End If
@@ -468,7 +468,7 @@ Partial Public Class MainWindow
         ' AK1 hides the B-channel controls.
         If lb_modul.Content = "AK1" Then
             Zeigeroption.IsChecked = False
-            Button3_Click()
+            Zeigeroption_Click()
 
             Button2.Visibility = Visibility.Hidden
             NULLB.Visibility = Visibility.Hidden

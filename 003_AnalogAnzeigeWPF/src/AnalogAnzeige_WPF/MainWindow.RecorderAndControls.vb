@@ -293,12 +293,12 @@ Partial Public Class MainWindow
         'Textbox Messwert auf Rot
         HMess.Foreground = Brushes.Red
 
-        ' With the pointer option on, only the first channel is switched and Button3_Click runs.
+        ' With the pointer option on, only the first channel is switched and Zeigeroption_Click runs.
         ' Otherwise both channels are switched.
         If Zeigeroption.IsChecked = True Then
             mo1_wechsel()
 
-            Button3_Click()
+            Zeigeroption_Click()
 
         Else
             mo1_wechsel()
@@ -664,7 +664,7 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' Leaving limit tracking reverses every lock and marker set when it was checked, then runs
-    ''' Button3_Click.
+    ''' Zeigeroption_Click.
     ''' </summary>
     Private Sub MaxMin_Unchecked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles tb_MaxMin.Unchecked
         grenze_max.Visibility = Windows.Visibility.Hidden
@@ -691,7 +691,7 @@ Partial Public Class MainWindow
         REC.IsEnabled = True
         tb_maxminstart.IsChecked = False
 
-        Button3_Click()
+        Zeigeroption_Click()
     End Sub
 End Class
 End Namespace

@@ -215,7 +215,7 @@ Partial Public Class MainWindow
 
                                 ' These calls run only after every attribute is loaded, because
                                 ' they depend on Zeigeroption, index and indextimer together.
-                                Button3_Click()
+                                Zeigeroption_Click()
                                 indexauswahl()
                                 indexauswahltimer()
                                 bereichsgrenz_erreicht()
@@ -272,7 +272,7 @@ Partial Public Class MainWindow
     ''' Checked means the A + B sum mode: only the green A pointer is shown and both channel buttons
     ''' are locked. Unchecked shows A in red again.
     ''' </summary>
-    Private Sub Button3_Click()
+    Private Sub Zeigeroption_Click()
 
         If Zeigeroption.IsChecked = True Then
 
