@@ -187,53 +187,53 @@ Partial Public Class MainWindow
         Dim x, i As Integer
 
         If cb_linreg.IsChecked = True Then
-            ae = 0
-            z = 0
-            af = 0
-            v = 0
-            ag = 0
-            w = 0
+            summe_t = 0
+            summe_tt = 0
+            summe_a = 0
+            summe_ta = 0
+            summe_b = 0
+            summe_tb = 0
 
-            ' Least-squares line over all zaehler samples. aa = (n·Σxy − Σx·Σy)/(n·Σx² − (Σx)²) is
-            ' the slope and ab = (Σx²·Σy − Σx·Σxy)/(same) is the offset. Example: points (0,1),
-            ' (1,3), (2,5) give aa = (39 − 27)/6 = 2 and ab = (45 − 39)/6 = 1.
+            ' Least-squares line over all zaehler samples. steigung_a = (n·Σxy − Σx·Σy)/(n·Σx² − (Σx)²) is
+            ' the slope and abschnitt_a = (Σx²·Σy − Σx·Σxy)/(same) is the offset. Example: points (0,1),
+            ' (1,3), (2,5) give steigung_a = (39 − 27)/6 = 2 and abschnitt_a = (45 − 39)/6 = 1.
             For x = 0 To zaehler - 1
-                ae = ae + rec_array(0, x)
+                summe_t = summe_t + rec_array(0, x)
 
-                z = z + rec_array(0, x) * rec_array(0, x)
-                af = af + rec_array(1, x)
-                v = v + rec_array(0, x) * rec_array(1, x)
+                summe_tt = summe_tt + rec_array(0, x) * rec_array(0, x)
+                summe_a = summe_a + rec_array(1, x)
+                summe_ta = summe_ta + rec_array(0, x) * rec_array(1, x)
                 If Zeigeroption.IsChecked = False Then
-                    ag = ag + rec_array_B(1, x)
-                    w = w + rec_array(0, x) * rec_array_B(1, x)
+                    summe_b = summe_b + rec_array_B(1, x)
+                    summe_tb = summe_tb + rec_array(0, x) * rec_array_B(1, x)
                 End If
             Next
-            'aa & ab sind die verbesserung um die wert zu quitschen
-            aa = (zaehler * v - ae * af) / (zaehler * z - ae * ae)
-            ab = (z * af - ae * v) / (zaehler * z - ae * ae)
+            'steigung_a & abschnitt_a sind die verbesserung um die wert zu quitschen
+            steigung_a = (zaehler * summe_ta - summe_t * summe_a) / (zaehler * summe_tt - summe_t * summe_t)
+            abschnitt_a = (summe_tt * summe_a - summe_t * summe_ta) / (zaehler * summe_tt - summe_t * summe_t)
             If Zeigeroption.IsChecked = False Then
-                ac = (zaehler * w - ae * ag) / (zaehler * z - ae * ae)
-                ad = (z * ag - ae * w) / (zaehler * z - ae * ae)
+                steigung_b = (zaehler * summe_tb - summe_t * summe_b) / (zaehler * summe_tt - summe_t * summe_t)
+                abschnitt_b = (summe_tt * summe_b - summe_t * summe_tb) / (zaehler * summe_tt - summe_t * summe_t)
             End If
             For i = 0 To zaehler - 1
                 ' Format rounds each corrected value to three decimals, so removing and restoring
                 ' the trend can shift a value by up to 0.0005 per pass.
-                rec_array(1, i) = Format(rec_array(1, i) - (aa * rec_array(0, i) + ab), "#####0.000")
+                rec_array(1, i) = Format(rec_array(1, i) - (steigung_a * rec_array(0, i) + abschnitt_a), "#####0.000")
                 If Zeigeroption.IsChecked = False Then
-                    rec_array_B(1, i) = Format(rec_array_B(1, i) - (ac * rec_array(0, i) + ad), "#####0.000")
+                    rec_array_B(1, i) = Format(rec_array_B(1, i) - (steigung_b * rec_array(0, i) + abschnitt_b), "#####0.000")
 
                 End If
             Next
 
 
         Else
-            ' Restoring adds back the last fitted line. aa, ab, ac and ad must therefore still
+            ' Restoring adds back the last fitted line. steigung_a, abschnitt_a, steigung_b and abschnitt_b must therefore still
             ' hold the values used when the trend was subtracted.
             If cb_linreg.IsChecked = False Then
                 For i = 0 To zaehler - 1
-                    rec_array(1, i) = Format(rec_array(1, i) + (aa * rec_array(0, i) + ab), "#####0.000")
+                    rec_array(1, i) = Format(rec_array(1, i) + (steigung_a * rec_array(0, i) + abschnitt_a), "#####0.000")
                     If Zeigeroption.IsChecked = False Then
-                        rec_array_B(1, i) = Format(rec_array_B(1, i) + (ac * rec_array(0, i) + ad), "#####0.000")
+                        rec_array_B(1, i) = Format(rec_array_B(1, i) + (steigung_b * rec_array(0, i) + abschnitt_b), "#####0.000")
 
                     End If
                 Next

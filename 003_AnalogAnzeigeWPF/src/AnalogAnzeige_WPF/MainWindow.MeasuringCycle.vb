@@ -222,7 +222,7 @@ Partial Public Class MainWindow
                                     millimetercanvas.Children.Add(pathsammlung_B(pathobjekte))
                                 End If
 
-                                u = 0
+                                pfad_segmente = 0
                             End If
 
                             ' Page change once the time passes the right edge. offsetx moves one
@@ -234,7 +234,7 @@ Partial Public Class MainWindow
                                 zeigerx = 0
                                 loeschepathO(0)
                                 pathobjekte = 1
-                                u = 0
+                                pfad_segmente = 0
 
                                 pathfigursammlung(pathobjekte) = New PathFigure
                                 pathsammlung(pathobjekte) = New Path
@@ -273,19 +273,19 @@ Partial Public Class MainWindow
                                 millimetercanvas.Children.Add(rahmen_rec)
 
                             End If
-                            ' Each Path takes at most 99 segments: u counts 1 to 99, and at 99 a
+                            ' Each Path takes at most 99 segments: pfad_segmente counts 1 to 99, and at 99 a
                             ' new Path starts at the point just drawn, so the curve stays
                             ' unbroken. pathobjekte grows by one per 99 points and goes back to 1
                             ' only on a page change.
-                            u = u + 1
-                            If u < 100 Then
+                            pfad_segmente = pfad_segmente + 1
+                            If pfad_segmente < 100 Then
                                 pathfigursammlung(pathobjekte).Segments.Add(New System.Windows.Media.LineSegment(New System.Windows.Point(zeigerx, zeigery), True))
 
                                 If messwertoperator2 <> 0 And Zeigeroption.IsChecked = False Then
                                     pathfigursammlung_B(pathobjekte).Segments.Add(New System.Windows.Media.LineSegment(New System.Windows.Point(zeigerx, zeigery_B), True))
                                 End If
 
-                                If u = 99 Then
+                                If pfad_segmente = 99 Then
                                     pathobjekte = pathobjekte + 1
                                     pathfigursammlung(pathobjekte) = New PathFigure
                                     pathsammlung(pathobjekte) = New Path
@@ -313,7 +313,7 @@ Partial Public Class MainWindow
                                         pathfigursammlung_B(pathobjekte).StartPoint = New Point(zeigerx, zeigery_B)
                                         millimetercanvas.Children.Add(pathsammlung_B(pathobjekte))
                                     End If
-                                    u = 0
+                                    pfad_segmente = 0
                                 End If
 
                                 millimetercanvas.Children.Remove(rahmen_rec)

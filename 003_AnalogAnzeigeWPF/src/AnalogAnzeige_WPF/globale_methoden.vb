@@ -44,12 +44,12 @@ Module globale_methoden
 
 #Region "Zeichnen"
     ' Segments in the current recorder Path (1 to 99).
-    Public u As Integer
-    ' Sums of the least-squares fit in linreg: ae = Σt, z = Σt², af = ΣA, v = Σt·A, ag = ΣB,
-    ' w = Σt·B. aa/ab (A) and ac/ad (B) are slope and offset; they are kept, so the fitted
+    Public pfad_segmente As Integer
+    ' Sums of the least-squares fit in linreg over the time t and the values of channel A and
+    ' B (summe_tt = Σt², summe_ta = Σt·A). Slope and offset per channel are kept, so the fitted
     ' line can be added back.
-    Public ae, z, af, v, ag, w As Double
-    Public aa, ab, ac, ad As Double
+    Public summe_t, summe_tt, summe_a, summe_ta, summe_b, summe_tb As Double
+    Public steigung_a, abschnitt_a, steigung_b, abschnitt_b As Double
 #End Region
 
 #Region "USBXpress"
