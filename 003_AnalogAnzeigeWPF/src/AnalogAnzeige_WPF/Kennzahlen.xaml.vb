@@ -565,14 +565,14 @@ Partial Public Class Kennzahlen
 
     Private Sub Kennzahlen_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
-        Dim i As String 'Hilfsvariable aus comreceive
+        Dim antwort As String 'Hilfsvariable aus comreceive
 
         If Demo_Master_merker = "Master" Then 'aufrufbar wenn ws usb angeschlossen
             ' A reply of "1" means no connection. The code still continues, and no filter entry
             ' matches that reply.
-            i = comreceive("[0fP]", 0)
+            antwort = comreceive("[0fP]", 0)
 
-            If i = "1" Then
+            If antwort = "1" Then
                 MessageBox.Show("No connection to WS-Modul! Please check the cable and restart the program", "Fehler", MessageBoxButton.OK, MessageBoxImage.Hand, MessageBoxResult.Yes)
             End If
 
@@ -582,25 +582,25 @@ Partial Public Class Kennzahlen
 
             ' Only the exact reply text "[0fP!" plus four digits plus "]" selects an entry. Any
             ' other reply leaves the current selection.
-            If i = "[0fP!0010]" Then
+            If antwort = "[0fP!0010]" Then
                 cb_filter.SelectedIndex = 0
             End If
-            If i = "[0fP!0020]" Then
+            If antwort = "[0fP!0020]" Then
                 cb_filter.SelectedIndex = 1
             End If
-            If i = "[0fP!0040]" Then
+            If antwort = "[0fP!0040]" Then
                 cb_filter.SelectedIndex = 2
             End If
-            If i = "[0fP!0080]" Then
+            If antwort = "[0fP!0080]" Then
                 cb_filter.SelectedIndex = 3
             End If
-            If i = "[0fP!0100]" Then
+            If antwort = "[0fP!0100]" Then
                 cb_filter.SelectedIndex = 4
             End If
-            If i = "[0fP!0200]" Then
+            If antwort = "[0fP!0200]" Then
                 cb_filter.SelectedIndex = 5
             End If
-            If i = "[0fP!0400]" Then
+            If antwort = "[0fP!0400]" Then
                 cb_filter.SelectedIndex = 6
             End If
 

@@ -523,25 +523,25 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Sub Kommunikationsaufbau(ByVal commport As String)
 
-        Dim Portnummer As Integer
+        Dim anzahl_geraete As Integer
         Dim index As Integer
 
-        Portnummer = 0
+        anzahl_geraete = 0
         ' A USB handle is closed only if the previous connection was USB.
         If schnittstellen_merker = 0 Then
             SI_Close(hUSBDevice)
         End If
 
 
-        status = SI_GetNumDevices(Portnummer)
+        status = SI_GetNumDevices(anzahl_geraete)
 
         If status = 0 Then
-            For index = 0 To Portnummer - 1
+            For index = 0 To anzahl_geraete - 1
                 status = SI_GetProductString(index, DevStr(0), 0)
             Next index
             schnittstelleStr = "USB"
             hUSBDevice = Nothing
-            status = SI_Open(Portnummer - 1, hUSBDevice)
+            status = SI_Open(anzahl_geraete - 1, hUSBDevice)
             status = SI_SetTimeouts(200, 200)
             status = SI_SetBaudRate(hUSBDevice, 115200)
             schnittstellen_merker = 0

@@ -359,31 +359,31 @@ Partial Public Class MainWindow
     Private Sub leuchteR_PreviewMouseRightButtonUp(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles leuchteR.PreviewMouseRightButtonUp
         ' The IsLoaded check stops a second Kennzahlen window from opening. The dialog is centred
         ' on this window, e.g. Left 100, Width 800, dialog width 400 gives 300.
-        If instanz1.IsLoaded = False Then
-            instanz1 = New AnalogAnzeige_WPF.Kennzahlen
-            instanz1.Left = Me.Left + (Me.Width / 2) - (instanz1.Width / 2)
-            instanz1.Top = Me.Top + (Me.Height / 2) - (instanz1.Height / 2)
-            instanz1.ShowDialog()
+        If kennzahlen_fenster.IsLoaded = False Then
+            kennzahlen_fenster = New AnalogAnzeige_WPF.Kennzahlen
+            kennzahlen_fenster.Left = Me.Left + (Me.Width / 2) - (kennzahlen_fenster.Width / 2)
+            kennzahlen_fenster.Top = Me.Top + (Me.Height / 2) - (kennzahlen_fenster.Height / 2)
+            kennzahlen_fenster.ShowDialog()
         End If
 
     End Sub
 
     Private Sub leuchteG_PreviewMouseRightButtonUp(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles leuchteG.PreviewMouseRightButtonUp
-        If instanz1.IsLoaded = False Then
-            instanz1 = New AnalogAnzeige_WPF.Kennzahlen
-            instanz1.Left = Me.Left + (Me.Width / 2) - (instanz1.Width / 2)
-            instanz1.Top = Me.Top + (Me.Height / 2) - (instanz1.Height / 2)
-            instanz1.ShowDialog()
+        If kennzahlen_fenster.IsLoaded = False Then
+            kennzahlen_fenster = New AnalogAnzeige_WPF.Kennzahlen
+            kennzahlen_fenster.Left = Me.Left + (Me.Width / 2) - (kennzahlen_fenster.Width / 2)
+            kennzahlen_fenster.Top = Me.Top + (Me.Height / 2) - (kennzahlen_fenster.Height / 2)
+            kennzahlen_fenster.ShowDialog()
         End If
 
     End Sub
 
     Private Sub leuchteB_PreviewMouseRightButtonUp(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles leuchteB.PreviewMouseRightButtonUp
-        If instanz1.IsLoaded = False Then
-            instanz1 = New AnalogAnzeige_WPF.Kennzahlen
-            instanz1.Left = Me.Left + (Me.Width / 2) - (instanz1.Width / 2)
-            instanz1.Top = Me.Top + (Me.Height / 2) - (instanz1.Height / 2)
-            instanz1.ShowDialog()
+        If kennzahlen_fenster.IsLoaded = False Then
+            kennzahlen_fenster = New AnalogAnzeige_WPF.Kennzahlen
+            kennzahlen_fenster.Left = Me.Left + (Me.Width / 2) - (kennzahlen_fenster.Width / 2)
+            kennzahlen_fenster.Top = Me.Top + (Me.Height / 2) - (kennzahlen_fenster.Height / 2)
+            kennzahlen_fenster.ShowDialog()
         End If
 
 
@@ -402,11 +402,11 @@ Partial Public Class MainWindow
 
     Sub oeffnen() Handles b_oeffnen.Click
 
-        Dim StreWorkbookCell As String
+        Dim dateipfad As String
         Dim dateiöffnen As New Microsoft.Win32.OpenFileDialog
         Dim strOrderFilePath As String
 
-        StreWorkbookCell = ""
+        dateipfad = ""
         ' Errors are passed over from here on, so a cancelled dialog or a missing order file gives
         ' no message.
         On Error Resume Next
@@ -417,14 +417,14 @@ Partial Public Class MainWindow
             dateiöffnen.FilterIndex = 1
             dateiöffnen.RestoreDirectory = True
             dateiöffnen.ShowDialog()
-            StreWorkbookCell = dateiöffnen.FileName
+            dateipfad = dateiöffnen.FileName
         Else
             dateiöffnen.InitialDirectory = System.AppDomain.CurrentDomain.BaseDirectory()
             strOrderFilePath = System.AppDomain.CurrentDomain.BaseDirectory() & "\SELDARIO_Order.pdf"
-            StreWorkbookCell = strOrderFilePath
+            dateipfad = strOrderFilePath
         End If
         ' Process.Start opens the file in the program associated with its type.
-        System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(StreWorkbookCell) With {.UseShellExecute = True})
+        System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(dateipfad) With {.UseShellExecute = True})
 
 
     End Sub

@@ -16,7 +16,7 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
     Dim stopwatch As Stopwatch = New Stopwatch()
-    Dim instanz1 As Kennzahlen = New Kennzahlen()
+    Dim kennzahlen_fenster As Kennzahlen = New Kennzahlen()
 
     'KENNZAHLENAUGE 1
 
