@@ -330,15 +330,15 @@ Partial Public Class Kennzahlen
 
     Private Sub kenn_HebelA_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles kenn_HebelA.PreviewKeyDown
 
-        Dim i As Double
+        Dim taste As Double
 
-        i = e.Key
+        taste = e.Key
 
-        ' And binds tighter than Or, so each range test pairs up as written. The numbers are
-        ' compared against the numeric values of the WPF Key enumeration, and any key outside the
-        ' listed ranges and values is swallowed before it reaches the box. The same test is
+        ' And binds tighter than Or, so each range test pairs up as written: top-row digits
+        ' (between Insert and A), arrows, Back, minus, decimal and comma, or keypad digits (between
+        ' Sleep and Multiply). Any other key is swallowed before it reaches the box. The same test is
         ' repeated in every input box below, so a change must be made in all nine.
-        If i < 44 And i > 31 Or i = 23 Or i = 25 Or i = 2 Or i = 143 Or i = 88 Or i = 142 Or i > 73 And i < 84 Then
+        If taste < Key.A And taste > Key.Insert Or taste = Key.Left Or taste = Key.Right Or taste = Key.Back Or taste = Key.OemMinus Or taste = Key.Decimal Or taste = Key.OemComma Or taste > Key.Sleep And taste < Key.Multiply Then
 
         Else
             e.Handled = True
@@ -348,11 +348,11 @@ Partial Public Class Kennzahlen
 
     Private Sub kenn_AlphaA_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles kenn_AlphaA.PreviewKeyDown
 
-        Dim i As Double
+        Dim taste As Double
 
-        i = e.Key
+        taste = e.Key
 
-        If i < 44 And i > 31 Or i = 23 Or i = 25 Or i = 2 Or i = 143 Or i = 88 Or i = 142 Or i > 73 And i < 84 Then
+        If taste < Key.A And taste > Key.Insert Or taste = Key.Left Or taste = Key.Right Or taste = Key.Back Or taste = Key.OemMinus Or taste = Key.Decimal Or taste = Key.OemComma Or taste > Key.Sleep And taste < Key.Multiply Then
 
         Else
             e.Handled = True
@@ -362,11 +362,11 @@ Partial Public Class Kennzahlen
 
     Private Sub kenn_laengeA_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles kenn_laengeA.PreviewKeyDown
 
-        Dim i As Double
+        Dim taste As Double
 
-        i = e.Key
+        taste = e.Key
 
-        If i < 44 And i > 31 Or i = 23 Or i = 25 Or i = 2 Or i = 143 Or i = 88 Or i = 142 Or i > 73 And i < 84 Then
+        If taste < Key.A And taste > Key.Insert Or taste = Key.Left Or taste = Key.Right Or taste = Key.Back Or taste = Key.OemMinus Or taste = Key.Decimal Or taste = Key.OemComma Or taste > Key.Sleep And taste < Key.Multiply Then
 
         Else
             e.Handled = True
@@ -375,11 +375,11 @@ Partial Public Class Kennzahlen
 
     Private Sub kenn_Um_fak_A_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles kenn_Um_fak_A.PreviewKeyDown
 
-        Dim i As Double
+        Dim taste As Double
 
-        i = e.Key
+        taste = e.Key
 
-        If i < 44 And i > 31 Or i = 23 Or i = 25 Or i = 2 Or i = 143 Or i = 88 Or i = 142 Or i > 73 And i < 84 Then
+        If taste < Key.A And taste > Key.Insert Or taste = Key.Left Or taste = Key.Right Or taste = Key.Back Or taste = Key.OemMinus Or taste = Key.Decimal Or taste = Key.OemComma Or taste > Key.Sleep And taste < Key.Multiply Then
 
         Else
             e.Handled = True
@@ -388,11 +388,11 @@ Partial Public Class Kennzahlen
 
     Private Sub kenn_HebelB_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles kenn_HebelB.PreviewKeyDown
 
-        Dim i As Double
+        Dim taste As Double
 
-        i = e.Key
+        taste = e.Key
 
-        If i < 44 And i > 31 Or i = 23 Or i = 25 Or i = 2 Or i = 143 Or i = 88 Or i = 142 Or i > 73 And i < 84 Then
+        If taste < Key.A And taste > Key.Insert Or taste = Key.Left Or taste = Key.Right Or taste = Key.Back Or taste = Key.OemMinus Or taste = Key.Decimal Or taste = Key.OemComma Or taste > Key.Sleep And taste < Key.Multiply Then
 
         Else
             e.Handled = True
@@ -403,11 +403,11 @@ Partial Public Class Kennzahlen
 
     Private Sub kenn_AlphaB_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles kenn_AlphaB.PreviewKeyDown
 
-        Dim i As Double
+        Dim taste As Double
 
-        i = e.Key
+        taste = e.Key
 
-        If i < 44 And i > 31 Or i = 23 Or i = 25 Or i = 2 Or i = 143 Or i = 88 Or i = 142 Or i > 73 And i < 84 Then
+        If taste < Key.A And taste > Key.Insert Or taste = Key.Left Or taste = Key.Right Or taste = Key.Back Or taste = Key.OemMinus Or taste = Key.Decimal Or taste = Key.OemComma Or taste > Key.Sleep And taste < Key.Multiply Then
 
         Else
             e.Handled = True
@@ -418,12 +418,12 @@ Partial Public Class Kennzahlen
 
     Private Sub kenn_LaengeB_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles kenn_LaengeB.PreviewKeyDown
 
-        Dim i As Double
+        Dim taste As Double
 
-        i = e.Key
+        taste = e.Key
 
 
-        If i < 44 And i > 31 Or i = 23 Or i = 25 Or i = 2 Or i = 143 Or i = 88 Or i = 142 Or i > 73 And i < 84 Then
+        If taste < Key.A And taste > Key.Insert Or taste = Key.Left Or taste = Key.Right Or taste = Key.Back Or taste = Key.OemMinus Or taste = Key.Decimal Or taste = Key.OemComma Or taste > Key.Sleep And taste < Key.Multiply Then
 
         Else
             e.Handled = True
@@ -433,11 +433,11 @@ Partial Public Class Kennzahlen
 
     Private Sub kenn_Um_fak_B_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles kenn_Um_fak_B.PreviewKeyDown
 
-        Dim i As Double
+        Dim taste As Double
 
-        i = e.Key
+        taste = e.Key
 
-        If i < 44 And i > 31 Or i = 23 Or i = 25 Or i = 2 Or i = 143 Or i = 88 Or i = 142 Or i > 73 And i < 84 Then
+        If taste < Key.A And taste > Key.Insert Or taste = Key.Left Or taste = Key.Right Or taste = Key.Back Or taste = Key.OemMinus Or taste = Key.Decimal Or taste = Key.OemComma Or taste > Key.Sleep And taste < Key.Multiply Then
 
         Else
             e.Handled = True
@@ -448,11 +448,11 @@ Partial Public Class Kennzahlen
 
     Private Sub kenn_X_auflB_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles kenn_X_auflB.PreviewKeyDown
 
-        Dim i As Double
+        Dim taste As Double
 
-        i = e.Key
+        taste = e.Key
 
-        If i < 44 And i > 31 Or i = 23 Or i = 25 Or i = 2 Or i = 143 Or i = 88 Or i = 142 Or i > 73 And i < 84 Then
+        If taste < Key.A And taste > Key.Insert Or taste = Key.Left Or taste = Key.Right Or taste = Key.Back Or taste = Key.OemMinus Or taste = Key.Decimal Or taste = Key.OemComma Or taste > Key.Sleep And taste < Key.Multiply Then
 
         Else
             e.Handled = True

@@ -438,8 +438,7 @@ Partial Public Class MainWindow
         messbereich = 2000
         ident = RenderCapability.Tier >> 16
         timer1 = New DispatcherTimer(DispatcherPriority.Send)
-        ' 10000 ticks is 1 ms.
-        timer1.Interval = New TimeSpan(10000)
+        timer1.Interval = New TimeSpan(TimeSpan.TicksPerMillisecond)
         AddHandler timer1.Tick, AddressOf timer_Tick
         ' clickereignis is 1 only while the stored settings are read.
         clickereignis = 1

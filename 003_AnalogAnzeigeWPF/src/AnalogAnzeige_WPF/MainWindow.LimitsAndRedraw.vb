@@ -276,9 +276,8 @@ Partial Public Class MainWindow
         loeschepathO(1)
         pb_Ladeanzeige.BorderBrush = (Brushes.Blue)
         lb_progress.Content = "Drawing"
-        ' 0 is Visibility.Visible.
-        lb_progress.Visibility = 0
-        pb_Ladeanzeige.Visibility = 0
+        lb_progress.Visibility = Windows.Visibility.Visible
+        pb_Ladeanzeige.Visibility = Windows.Visibility.Visible
 
         Dim neuesquadratx, messwert_y1, messwert_y2 As Double
 

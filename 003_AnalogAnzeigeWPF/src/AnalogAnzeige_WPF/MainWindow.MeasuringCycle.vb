@@ -462,10 +462,10 @@ Partial Public Class MainWindow
                 ' The result is held as a number: OK (1) rebuilds the link and restarts polling,
                 ' and Cancel (2) closes the window.
                 nachricht = MessageBox.Show("No connection to WS-Modul! Please check the cable", "Fehler", MessageBoxButton.OKCancel, MessageBoxImage.Error, MessageBoxResult.Yes)
-                If nachricht = 1 Then
+                If nachricht = MessageBoxResult.OK Then
                     Kommunikationsaufbau(commport)
                     timer1.Start()
-                ElseIf nachricht = 2 Then
+                ElseIf nachricht = MessageBoxResult.Cancel Then
                     Me.Close()
                 End If
 
