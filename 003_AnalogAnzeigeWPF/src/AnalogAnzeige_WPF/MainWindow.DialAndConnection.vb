@@ -21,13 +21,10 @@ Partial Public Class MainWindow
     ''' 200.
     ''' </summary>
     Private Sub zeichne_zeigerdick(ByRef x1 As Double, ByRef y1 As Double, ByRef x2 As Double, ByRef y2 As Double)
-        Dim hy_zeiger As Double = (CType((zeiger.X1 - x2) ^ 2 + (zeiger.Y1 - y2) ^ 2, Double)) ^ 0.5
-        Dim x, y As Double
+        Dim hy_zeiger As Double = ((zeiger.X1 - x2) ^ 2 + (zeiger.Y1 - y2) ^ 2) ^ 0.5
 
-        x = zeiger.X1 - (hy_zeiger * 3 / 4) * Cos(akt_winkel * Math.PI / 180)
-        y = zeiger.Y1 - (hy_zeiger * 3 / 4) * Sin(akt_winkel * Math.PI / 180)
-        x1 = x
-        y1 = y
+        x1 = zeiger.X1 - (hy_zeiger * 3 / 4) * Cos(akt_winkel * Math.PI / 180)
+        y1 = zeiger.Y1 - (hy_zeiger * 3 / 4) * Sin(akt_winkel * Math.PI / 180)
 
     End Sub
     Private Sub zeichne_zeiger(ByRef x2 As Double, ByRef y2 As Double, ByVal zeigerposi As Double, ByVal leuchtenummer As Integer)
@@ -53,7 +50,7 @@ Partial Public Class MainWindow
         ' Sin(dritterwinkel) equals Cos(akt_winkel), so (x_scale2, y_scale2) lies at distance
         ' radius from the pivot, in the pointer direction.
         dritterwinkel = 180 - akt_winkel - 90
-        Dim x, y As Double
+        Dim wurzel1, wurzel2 As Double
 
 
         y_scale2 = zeiger.Y1 - Sin(akt_winkel * Math.PI / 180) * radius
@@ -69,18 +66,17 @@ Partial Public Class MainWindow
         Dim o = (((b - mittelpunkt_abzug) ^ 2 + zeiger.X1 ^ 2 - (radius_scale) ^ 2)) / (1 + m ^ 2)
         ' If the line misses the circle, the root has a negative argument, and ^ 0.5 then yields
         ' NaN rather than an exception.
-        x = -(e / 2) + ((e / 2) ^ 2 - o) ^ 0.5
-        ' Despite its name, y holds the second x root, not a y coordinate.
-        y = -(e / 2) - ((e / 2) ^ 2 - o) ^ 0.5
+        wurzel1 = -(e / 2) + ((e / 2) ^ 2 - o) ^ 0.5
+        wurzel2 = -(e / 2) - ((e / 2) ^ 2 - o) ^ 0.5
 
-        y_scale1 = m * x + b
+        y_scale1 = m * wurzel1 + b
         ' Only the root whose y value is at most 300 is kept. The other root lies on the far side
         ' of the circle.
         If y_scale1 > 300 Then
-            y_scale1 = m * y + b
-            x2 = y
+            y_scale1 = m * wurzel2 + b
+            x2 = wurzel2
         Else
-            x2 = x
+            x2 = wurzel1
         End If
 
         y2 = y_scale1
@@ -308,23 +304,23 @@ Partial Public Class MainWindow
     Private Sub rechne_grenzen_laenge(ByRef x As Double, ByRef y As Double)
         Dim mAb As Double
         Dim bAb As Double
-        Dim xab As Double
-        Dim yab As Double
+        Dim wurzel1 As Double
+        Dim wurzel2 As Double
 
         ' A point with x equal to zeiger.X1 makes this slope infinite.
         mAb = (y - zeiger.Y1) / (x - zeiger.X1)
         bAb = zeiger.Y1 - mAb * zeiger.X1
         Dim e = (-2 * zeiger.X1 + 2 * mAb * (bAb - mittelpunkt_abzug)) / (1 + mAb ^ 2)
         Dim o = (((bAb - mittelpunkt_abzug) ^ 2 + zeiger.X1 ^ 2 - (mittelpunkt_abzug - 85) ^ 2)) / (1 + mAb ^ 2)
-        xab = -(e / 2) + ((e / 2) ^ 2 - o) ^ 0.5
-        yab = -(e / 2) - ((e / 2) ^ 2 - o) ^ 0.5
+        wurzel1 = -(e / 2) + ((e / 2) ^ 2 - o) ^ 0.5
+        wurzel2 = -(e / 2) - ((e / 2) ^ 2 - o) ^ 0.5
 
-        y = mAb * xab + bAb
+        y = mAb * wurzel1 + bAb
         If y > 600 Then
-            y = mAb * yab + bAb
-            x = yab
+            y = mAb * wurzel2 + bAb
+            x = wurzel2
         Else
-            x = xab
+            x = wurzel1
         End If
 
 
@@ -573,18 +569,12 @@ Partial Public Class MainWindow
         AchsUm(Achsnummer)
         ' Modulerkennung senden
         If schnittstelleStr = "COM" Then
-            Dim InputString1 As String
-            Dim RecTimeout1 As Double
-            Dim InputString2 As String
-            Dim Laenge As Integer
+            Dim antwort As String
 
-            InputString1 = "[0VN]"
-            RecTimeout1 = 0
-            InputString2 = comreceive(InputString1, RecTimeout1)
-            Laenge = InputString2.Length
+            antwort = comreceive("[0VN]", 0)
             ' Drops the first five characters and the last one. A 12-character reply leaves
             ' characters 6 to 11.
-            lb_modul.Content = Mid(InputString2, 6, Laenge - 6)
+            lb_modul.Content = Mid(antwort, 6, antwort.Length - 6)
 
 
         End If

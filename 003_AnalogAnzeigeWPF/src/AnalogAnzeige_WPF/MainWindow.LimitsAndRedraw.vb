@@ -204,7 +204,6 @@ Partial Public Class MainWindow
         ' Returns the arc length from the start of the dial arc, in the units of radius. Positions
         ' before the start come out negative.
         Dim fi, zeiger_laenge_mittelpunkt As Double
-        Dim Ergebnis As Double
         ' Atan only returns -90 to 90 degrees, so the ratio alone cannot tell left from right of
         ' the pivot, and the test below settles that. Points above and left of the pivot run from
         ' 0 at the horizontal up to near 90.
@@ -221,8 +220,7 @@ Partial Public Class MainWindow
         zeiger_laenge_mittelpunkt = (fi - (90 - winkel / 2)) * 2 * Math.PI * radius / 360
         ' Umfang / 360 Grad * (%zeiger_laenge/winkel)
 
-        Ergebnis = zeiger_laenge_mittelpunkt
-        Return Ergebnis
+        Return zeiger_laenge_mittelpunkt
     End Function
     ' ***********************************************************************************************
     ' **************************** Array Malen ***********************************************************************

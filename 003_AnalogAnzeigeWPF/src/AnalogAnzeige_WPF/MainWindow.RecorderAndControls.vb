@@ -404,7 +404,6 @@ Partial Public Class MainWindow
 
         Dim dateipfad As String
         Dim dateiöffnen As New Microsoft.Win32.OpenFileDialog
-        Dim strOrderFilePath As String
 
         dateipfad = ""
         ' Errors are passed over from here on, so a cancelled dialog or a missing order file gives
@@ -420,8 +419,7 @@ Partial Public Class MainWindow
             dateipfad = dateiöffnen.FileName
         Else
             dateiöffnen.InitialDirectory = System.AppDomain.CurrentDomain.BaseDirectory()
-            strOrderFilePath = System.AppDomain.CurrentDomain.BaseDirectory() & "\SELDARIO_Order.pdf"
-            dateipfad = strOrderFilePath
+            dateipfad = System.AppDomain.CurrentDomain.BaseDirectory() & "\SELDARIO_Order.pdf"
         End If
         ' Process.Start opens the file in the program associated with its type.
         System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(dateipfad) With {.UseShellExecute = True})

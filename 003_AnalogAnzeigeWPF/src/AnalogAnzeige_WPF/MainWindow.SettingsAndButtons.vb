@@ -192,9 +192,9 @@ Partial Public Class MainWindow
                                 .MoveToNextAttribute()
                                 messwert_pro_sekunde_Fak = .Value
                                 .MoveToNextAttribute()
-                                IKA = .Value.ToString
+                                IKA = .Value
                                 .MoveToNextAttribute()
-                                IKB = .Value.ToString
+                                IKB = .Value
                                 .MoveToNextAttribute()
                                 Stelle_A = .Value
                                 .MoveToNextAttribute()
