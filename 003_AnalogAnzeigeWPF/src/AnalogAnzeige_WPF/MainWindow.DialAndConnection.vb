@@ -338,9 +338,9 @@ Partial Public Class MainWindow
                 aktualisiere_alles()
                 canvas_genauigkeit.Visibility = Visibility.Visible
                 HMess.Visibility = Visibility.Visible
-                Button1.Visibility = Visibility.Hidden
+                b_kanalA.Visibility = Visibility.Hidden
                 Nullen1.Visibility = Visibility.Visible
-                Button2.IsEnabled = False
+                b_kanalB.IsEnabled = False
                 Zeigeroption.IsEnabled = False
                 NULLB.IsEnabled = False
                 Grenzen.IsEnabled = False
@@ -359,12 +359,12 @@ Partial Public Class MainWindow
             End If
         Else
             canvas_genauigkeit.Visibility = Visibility.Hidden
-            ' Button1 and Button2 are re-enabled only outside the sum display.
+            ' b_kanalA and b_kanalB are re-enabled only outside the sum display.
             If Zeigeroption.IsChecked = False Then
-                Button1.IsEnabled = True
-                Button2.IsEnabled = True
+                b_kanalA.IsEnabled = True
+                b_kanalB.IsEnabled = True
             End If
-            Button1.Visibility = Visibility.Visible
+            b_kanalA.Visibility = Visibility.Visible
             Nullen1.Visibility = Visibility.Hidden
             NULLB.IsEnabled = True
             Grenzen.IsEnabled = True
@@ -384,8 +384,8 @@ Partial Public Class MainWindow
                 canvas_genauigkeit.Visibility = Visibility.Visible
                 Rectangle20.Stroke = Brushes.Blue
                 offsetB = 0
-                Button1.IsEnabled = False
-                Button2.IsEnabled = False
+                b_kanalA.IsEnabled = False
+                b_kanalB.IsEnabled = False
                 Nullenb.Visibility = Visibility.Visible
                 Zeigeroption.Visibility = Visibility.Hidden
                 NULL.IsEnabled = False
@@ -396,9 +396,9 @@ Partial Public Class MainWindow
             End If
         Else
             canvas_genauigkeit.Visibility = Visibility.Hidden
-            Button2.IsEnabled = True
+            b_kanalB.IsEnabled = True
             Nullenb.Visibility = Visibility.Hidden
-            Button1.IsEnabled = True
+            b_kanalA.IsEnabled = True
             Zeigeroption.Visibility = Visibility.Visible
             NULL.IsEnabled = True
             Grenzen.IsEnabled = True
@@ -465,7 +465,7 @@ Partial Public Class MainWindow
             Zeigeroption.IsChecked = False
             Zeigeroption_Click()
 
-            Button2.Visibility = Visibility.Hidden
+            b_kanalB.Visibility = Visibility.Hidden
             NULLB.Visibility = Visibility.Hidden
 
 

@@ -25,8 +25,8 @@ Partial Public Class MainWindow
             MMess.Foreground = Brushes.Red
             ' Pointer, recording, zero and max/min controls stay locked during limit mode and are
             ' unlocked when it ends.
-            Button1.IsEnabled = False
-            Button2.IsEnabled = False
+            b_kanalA.IsEnabled = False
+            b_kanalB.IsEnabled = False
             REC.IsEnabled = False
             '*******************
             Zeigeroption.IsEnabled = False
@@ -52,8 +52,8 @@ Partial Public Class MainWindow
                 If messwertoperator1 = 0 Then HMess.Visibility = Windows.Visibility.Hidden '**************************
                 HMess.Foreground = Brushes.Red
                 MMess.Foreground = Brushes.Blue
-                Button1.IsEnabled = True
-                Button2.IsEnabled = True
+                b_kanalA.IsEnabled = True
+                b_kanalB.IsEnabled = True
             Else
                 ' Sum mode shows only HMess.
                 MMess.Visibility = Windows.Visibility.Hidden

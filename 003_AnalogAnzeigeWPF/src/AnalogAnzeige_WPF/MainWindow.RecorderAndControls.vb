@@ -649,8 +649,8 @@ Partial Public Class MainWindow
 
         End If
 
-        Button1.IsEnabled = False
-        Button2.IsEnabled = False
+        b_kanalA.IsEnabled = False
+        b_kanalB.IsEnabled = False
 
 
         Zeigeroption.IsEnabled = False
@@ -679,8 +679,8 @@ Partial Public Class MainWindow
         lb_max_B.Visibility = Windows.Visibility.Hidden
         lb_min_B.Visibility = Windows.Visibility.Hidden
 
-        Button1.IsEnabled = True
-        Button2.IsEnabled = True
+        b_kanalA.IsEnabled = True
+        b_kanalB.IsEnabled = True
 
 
         Zeigeroption.IsEnabled = True

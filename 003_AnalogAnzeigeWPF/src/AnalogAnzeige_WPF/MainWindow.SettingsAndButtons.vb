@@ -250,7 +250,7 @@ Partial Public Class MainWindow
     ''' Steps channel A through 1 (subtract), 2 (off), 3 (add), then back to 1. A start value of 0
     ''' goes to 1.
     ''' </summary>
-    Private Sub Button1_Click() Handles Button1.Click   'manueller Quellenwechsel
+    Private Sub b_kanalA_Click() Handles b_kanalA.Click   'manueller Quellenwechsel
         mo1 = mo1 + 1
         If mo1 = 4 Then mo1 = 1
         mo1_wechsel()
@@ -259,7 +259,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub Button2_Click() Handles Button2.Click   'manueller Quellenwechsel
+    Private Sub b_kanalB_Click() Handles b_kanalB.Click   'manueller Quellenwechsel
         mo2 = mo2 + 1
         If mo2 = 4 Then mo2 = 1
         mo2_wechsel()
@@ -281,8 +281,8 @@ Partial Public Class MainWindow
             zeiger2.Visibility = Windows.Visibility.Collapsed
             Zeigeroption.Content = "A  +  B"
             NULLB.Visibility = Windows.Visibility.Collapsed
-            Button1.IsEnabled = False
-            Button2.IsEnabled = False
+            b_kanalA.IsEnabled = False
+            b_kanalB.IsEnabled = False
             HMess.Foreground = Brushes.Green
             Zeiger_dick.Stroke = Brushes.Green
             NULL.BorderBrush = Brushes.Green
@@ -293,8 +293,8 @@ Partial Public Class MainWindow
         Else
 
             Zeigeroption.Content = "A       B"
-            Button1.IsEnabled = True
-            Button2.IsEnabled = True
+            b_kanalA.IsEnabled = True
+            b_kanalB.IsEnabled = True
             leuchteG.Visibility = Windows.Visibility.Collapsed
             If messwertoperator2 <> 0 Then leuchteB.Visibility = Windows.Visibility.Visible
             If messwertoperator1 <> 0 Then leuchteR.Visibility = Windows.Visibility.Visible
@@ -325,7 +325,7 @@ Partial Public Class MainWindow
 
         If mo2 = 1 Then                           'KanalB Subtraktion
             messwertoperator2 = -1
-            Button2.Content = "B           -"
+            b_kanalB.Content = "B           -"
             Zeiger_dick2.Visibility = Windows.Visibility.Visible
             zeiger2.Visibility = Windows.Visibility.Visible
             ' The sum toggle is offered only while both channels are active. Switching either one
@@ -340,7 +340,7 @@ Partial Public Class MainWindow
 
         If mo2 = 2 Then                           'KanalB aus
             messwertoperator2 = 0
-            Button2.Content = "B           0"
+            b_kanalB.Content = "B           0"
             MMess.Visibility = Windows.Visibility.Collapsed
             NULLB.Visibility = Windows.Visibility.Collapsed
             Zeigeroption.Visibility = Windows.Visibility.Collapsed
@@ -353,7 +353,7 @@ Partial Public Class MainWindow
 
         If mo2 = 3 Then                       'KanalB Addition
             messwertoperator2 = 1
-            Button2.Content = "B           +"
+            b_kanalB.Content = "B           +"
             Zeiger_dick2.Visibility = Windows.Visibility.Visible
             zeiger2.Visibility = Windows.Visibility.Visible
             If messwertoperator1 <> 0 And messwertoperator2 <> 0 Then
@@ -373,7 +373,7 @@ Partial Public Class MainWindow
 
         If mo1 = 1 Then                           'KanalA Subtraktion
             messwertoperator1 = -1
-            Button1.Content = "A           -"
+            b_kanalA.Content = "A           -"
             Zeiger_dick.Visibility = Windows.Visibility.Visible
             zeiger.Visibility = Windows.Visibility.Visible
             If messwertoperator1 <> 0 And messwertoperator2 <> 0 Then
@@ -386,7 +386,7 @@ Partial Public Class MainWindow
 
         If mo1 = 2 Then                           'KanalA aus
             messwertoperator1 = 0
-            Button1.Content = "A           0"
+            b_kanalA.Content = "A           0"
             Zeigeroption.Visibility = Windows.Visibility.Collapsed
             Zeiger_dick.Visibility = Windows.Visibility.Collapsed
             zeiger.Visibility = Windows.Visibility.Collapsed
@@ -397,7 +397,7 @@ Partial Public Class MainWindow
 
         If mo1 = 3 Then                       'KanalA Addition
             messwertoperator1 = 1
-            Button1.Content = "A           +"
+            b_kanalA.Content = "A           +"
             Zeiger_dick.Visibility = Windows.Visibility.Visible
             zeiger.Visibility = Windows.Visibility.Visible
             If messwertoperator1 <> 0 And messwertoperator2 <> 0 Then
