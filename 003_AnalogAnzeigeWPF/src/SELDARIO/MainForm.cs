@@ -191,7 +191,7 @@ private async void MainForm_Load(object sender, EventArgs e)
 
     // --- PortCheck ---
 
-    string portCheckResult = await PortCheck.CheckPortsAndReturnSchemeOrMinus1Async(host);
+    string portCheckResult = await PortCheck.CheckPortsAndReturnOkOrMinus1Async(host);
 
     // "-1" means no port answered. The result file gets "Offline", and the window stays for three
     // seconds before exit.

@@ -12,7 +12,7 @@ namespace SELDARIO
 		/// </summary>
 		/// <param name="Host">The hostname or IP address to check.</param>
 		/// <returns>"ok" if a port is open, or "-1" if neither port is open.</returns>
-		public static async Task<string> CheckPortsAndReturnSchemeOrMinus1Async(string Host)
+		public static async Task<string> CheckPortsAndReturnOkOrMinus1Async(string Host)
 		{
 			Logger.Log("Checking Ports for '" + Host + "' ...");
 			string httpStartCall = "";
