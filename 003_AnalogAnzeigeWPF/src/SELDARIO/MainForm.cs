@@ -69,7 +69,7 @@ private async void MainForm_Load(object sender, EventArgs e)
             {
                 // Placement errors are ignored; the browser stays usable wherever it opened.
                 try { _engine.MoveBrowserNextTo(this, -15, 1200); }
-                catch (Exception ex) { }
+                catch (Exception) { }
             }
 
             _page = _engine.Page;
@@ -206,17 +206,14 @@ private async void MainForm_Load(object sender, EventArgs e)
         return;
     }
 
-    PlaywrightEngine engine;
-
     try
     {
-        engine = await pwTask;
-        _engine = engine;
+        _engine = await pwTask;
 
         if (WindowState == FormWindowState.Normal)
         {
             try { _engine.MoveBrowserNextTo(this, -15, 1200); }
-            catch (Exception ex) { }
+            catch (Exception) { }
         }
 
         _page = _engine.Page;

@@ -135,8 +135,6 @@ namespace SELDARIO
                     int safeWindowWidth = Math.Max(800, windowWidth);
                     int safeWindowHeight = Math.Max(600, windowHeight);
                     int safeViewportHeight = Math.Max(200, safeWindowHeight - 134);
-                    int safeWindowX = windowX;
-                    int safeWindowY = windowY;
 
                     // A persistent context is needed so the browser reads the Preferences file
                     // written above. The per-run directory also lets FindChromiumPidByUserDataDir
@@ -165,7 +163,7 @@ namespace SELDARIO
                                 "--disable-infobars",
                                 "--password-store=basic",
                                 "--use-mock-keychain",
-                                $"--window-position={safeWindowX},{safeWindowY}",
+                                $"--window-position={windowX},{windowY}",
                                 $"--window-size={safeWindowWidth},{safeWindowHeight}",
                                 "--app=about:blank"
                             }
@@ -374,9 +372,8 @@ namespace SELDARIO
             Rectangle pb = parent.Bounds;
             int x = pb.Right + offsetPx;
             int y = pb.Top;
-            int width = widthPx;
             int height = pb.Height;
-            WinApi.MoveWindow(BrowserWindowHandle, x, y, width, height, true);
+            WinApi.MoveWindow(BrowserWindowHandle, x, y, widthPx, height, true);
         }
 
         /// <summary>

@@ -46,7 +46,7 @@ namespace SELDARIO
                         certIssuerTLS = "CN=" + SplitVar[i + 2];
                         certStartDateTLS = ConvertLexDateToIntDate(SplitVar[i + 3]);
                         certEndDateTLS = ConvertLexDateToIntDate(SplitVar[i + 4]);
-                        bool Test = await FH.ClickElementAsync(page, "#DeviceCertificatesTable > div > div.tableHolder > table > tbody > tr:nth-child(" + CertCounter + ") > td:nth-child(2)", 1000);
+                        await FH.ClickElementAsync(page, "#DeviceCertificatesTable > div > div.tableHolder > table > tbody > tr:nth-child(" + CertCounter + ") > td:nth-child(2)", 1000);
                         await FH.WaitForElementAsync(page, "#downloadCert > span", 5000);
                         html = await FH.GetHTMLAsync(page, 2000);
                         certSerialTLS = ExtractLexmarkSerialNumber(html);
@@ -273,7 +273,6 @@ namespace SELDARIO
                 // field stays fixed.
                 getActiveCertificates += "|";
             }
-            string SN = Globals.SerialNumber;
             if (Globals.SerialNumber != "" && Globals.SerialNumber != null)
             {
                 getActiveCertificates = getActiveCertificates + "|" + Globals.SerialNumber;

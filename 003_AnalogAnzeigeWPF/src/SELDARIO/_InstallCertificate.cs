@@ -36,7 +36,6 @@ namespace SELDARIO
                 Log("Certificate file not found."); 
                 return false;
             }
-            string certName = Globals.CreateCertName(certFile);
             bool bResult = false;
             if (Globals.iRType == "Lexmark")
             {
@@ -360,13 +359,11 @@ namespace SELDARIO
         /// </summary>
         public static async Task<bool> RegisterCACertLBP253(IPage page, string certFile)
         {
-            bool bResult;
             await NavigateAndWaitAsync(page, Globals.HTTPCall + "/m_security_ca_regist.html");
             await WaitForPageReadyAsync(page);
             await ExecuteLocalJSAsync(page, "fileRegist(1, '" + certFile + "')");
             await WaitForPageReadyAsync(page);
-            bResult = await WaitForUrlAsync(page, "m_security_ca.html");
-            return bResult;
+            return await WaitForUrlAsync(page, "m_security_ca.html");
         }
 
         /// <summary>
@@ -489,8 +486,7 @@ namespace SELDARIO
         {
             await NavigateAndWaitAsync(page, Globals.HTTPCall + "/camanage.cgi?Action=GO_INSTKEYREG&FileName=" + certFile);
             await WaitForPageReadyAsync(page);
-            bool bResult = await WaitUntilUrlNotContainsAsync(page, "ACTION");
-            return bResult;
+            return await WaitUntilUrlNotContainsAsync(page, "ACTION");
         }
 
 

@@ -78,7 +78,7 @@ namespace SELDARIO
                         specIrAdv.Fields.Add(("disp", ""));
 
 
-                         var text = await PlaywrightMultipartUploader.UploadMultipartAsync(page, specIrAdv);
+                         await PlaywrightMultipartUploader.UploadMultipartAsync(page, specIrAdv);
  
                         // The upload reply is ignored here. Success is judged by reloading the key
                         // list, and an "'128'" entry still present after the upload counts as a
